@@ -1,0 +1,11 @@
+namespace Fendelor.Enums
+{
+	/// <summary>
+	/// Direction for sorted listings.
+	/// </summary>
+	public enum SortOrder
+	{
+		Ascending,
+		Descending
+	}
+}

@@ -1,0 +1,13 @@
+namespace Fendelor.Enums
+{
+	/// <summary>
+	/// Modes a screen can show an entity in.
+	/// </summary>
+	public enum ViewMode
+	{
+		Create,
+		View,
+		Edit,
+		Copy
+	}
+}

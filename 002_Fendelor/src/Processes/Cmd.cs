@@ -1,0 +1,97 @@
+using System;
+using System.Diagnostics;
+using System.Threading;
+using Fendelor.Tuple;
+
+namespace Fendelor.Processes
+{
+	public class Cmd
+	{
+		public static Pair<bool, string> Run(string exeName, string args, int milliseconds)
+		{
+			string outPutString = String.Empty;
+			Process proc = new Process();
+			proc.StartInfo.FileName = exeName;
+			proc.StartInfo.Arguments = args;
+			proc.StartInfo.UseShellExecute = false;
+			proc.StartInfo.RedirectStandardOutput = true;
+			proc.StartInfo.CreateNoWindow = true;
+			proc.Start();
+
+			// ReadToEnd blocks until the process closes its output, so the time limit below only
+			// covers the time after output ends.
+			outPutString = proc.StandardOutput.ReadToEnd();
+			proc.WaitForExit(milliseconds);
+			if (!proc.HasExited)
+			{
+				proc.Kill();
+			}
+
+			// After Kill, ExitCode may not be available yet, since there is no wait for the
+			// process to finish exiting.
+			return new Pair<bool, string>(proc.ExitCode == 0, outPutString);
+		}
+
+		/// <summary>
+		/// Runs the specified cmd
+		/// </summary>
+		/// <param name="exeName"></param>
+		/// <param name="args"></param>
+		/// <param name="timeout">time in seconds before we abort waiting for the process to end. Send <= 0 to wait forever.</param>
+		/// <param name="showWindow">show the process window to the user</param>
+		/// <returns></returns>
+		public static string Run(string exeName, string args, int timeout, bool showWindow)
+		{
+			string outPutString = String.Empty;
+			Process proc = new Process();
+			proc.StartInfo.FileName = exeName;
+			proc.StartInfo.Arguments = args;
+			proc.StartInfo.UseShellExecute = false;
+
+			if (!showWindow)
+			{
+				proc.StartInfo.CreateNoWindow = true;
+			}
+			// Output is redirected only when the window is hidden, so a visible window always
+			// returns an empty string.
+			proc.StartInfo.RedirectStandardOutput = !showWindow;
+			proc.Start();
+
+			if (timeout <= 0)
+			{
+				outPutString = proc.StandardOutput.ReadToEnd();
+				proc.WaitForExit();
+				return outPutString;
+			}
+			else
+			{
+				int remaining = timeout;
+				// Polls once per second, so the limit is counted in whole seconds; a timeout of 5
+				// waits about 5 seconds.
+				while (remaining > 0 && !proc.HasExited)
+				{
+					Thread.Sleep(TimeSpan.FromSeconds(1));
+					remaining--;
+				}
+			}
+
+			if (proc.HasExited)
+			{
+				if (!showWindow)
+				{
+					// A child that fills the redirected output buffer can block before exiting
+					// while this loop waits.
+					outPutString = proc.StandardOutput.ReadToEnd();
+				}
+				return outPutString;
+			}
+			else
+			{
+				proc.Kill();
+				// A timeout returns a message in place of the output, so callers cannot tell it
+				// from the process output by type.
+				return "Timed out at " + timeout + " seconds waiting for " + exeName + " to exit.";
+			}
+		}
+	}
+}
