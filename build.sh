@@ -1,0 +1,12 @@
+#!/usr/bin/env bash
+# Builds every part and runs every test assembly under mono with xunit.console.
+# Exit code is non-zero when a build or a test fails.
+set -eu
+cd "$(dirname "$0")"
+dotnet build Fendelor.slnx -nologo -v quiet
+runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+status=0
+mono "$runner" bin/*.Tests/*.Tests.dll -noshadow -parallel none | tee bin/test-output.txt || status=$?
+grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' bin/test-output.txt |
+  awk -F'[:,] *' '{t+=$2; e+=$4; f+=$6} END {print "tests: " (t-e-f) " passed, " (e+f) " failed"}'
+exit $status
