@@ -199,7 +199,7 @@ namespace Fendelor.Configuration
         }
 
         /// <summary>
-        /// The output follows the dictionary's enumeration order. A null value is expected to leave
+        /// The output follows the dictionary's enumeration order. A null value leaves
         /// the "value" attribute out, since XAttribute cannot hold null.
         /// </summary>
         protected static string GetBatchSaveXml(object sender, Dictionary<UserConfigurationAction, string> settings)
@@ -215,7 +215,7 @@ namespace Fendelor.Configuration
                 // Get the config key
                 key = GetConfigKey(iParent, kvp.Key);
                 // Create the xml element
-                feedChildItemXml = new XElement("item", new XAttribute("key", key), new XAttribute("value", kvp.Value));
+                feedChildItemXml = new XElement("item", new XAttribute("key", key), kvp.Value == null ? null : new XAttribute("value", kvp.Value));
                 // Add to the parent feed xml
                 feedChildXml.Add(feedChildItemXml);
             }

@@ -424,11 +424,10 @@ namespace Fendelor.Data
             // The "CmdTimeout" app setting overrides the 90-second default, in seconds.
             object timeout = ConfigurationManager.AppSettings.Get("CmdTimeout");
             int commandTimeout = 90;
-            if (timeout != null)
+            int configuredTimeout;
+            if (timeout != null && int.TryParse((string)timeout, out configuredTimeout))
             {
-                // If the value does not parse, TryParse sets the timeout to 0, which means no time
-                // limit, instead of keeping 90.
-                int.TryParse((string)timeout, out commandTimeout);
+                commandTimeout = configuredTimeout;
             }
             cmd.CommandTimeout = commandTimeout;
             if (parameters != null)

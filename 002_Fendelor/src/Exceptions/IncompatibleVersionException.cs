@@ -13,6 +13,8 @@ namespace Fendelor.Exceptions
         protected IncompatibleVersionException(SerializationInfo info, StreamingContext context)
             : base(info, context)
         {
+            ExpectedVersion = info.GetString("ExpectedVersion");
+            ActualVersion = info.GetString("ActualVersion");
         }
 
         public IncompatibleVersionException(string message)

@@ -279,17 +279,15 @@ namespace Fendelor.Extensions
             return count;
         }
 
-        private static string GetGroupByManyKey(object groupableObject)
+        private static object GetGroupByManyKey(object groupableObject)
         {
-            string key = string.Empty;
+            object key = string.Empty;
             if (groupableObject != null)
             {
                 Type type = groupableObject.GetType();
                 PropertyInfo property = type.GetProperty(_grouableObjectKeyPropertyName);
 
-                // The grouping column must be a string property. A key of any other type makes
-                // this cast throw.
-                if (property != null && property.CanRead) key = (string) property.GetValue(groupableObject, null);
+                if (property != null && property.CanRead) key = property.GetValue(groupableObject, null);
                 property = null;
                 type = null;
             }

@@ -1,8 +1,6 @@
 using System;
-using Fendelor.ApplicationBlocks;
 using Fendelor.Caching;
 using Fendelor.Logging;
-using Microsoft.Practices.EnterpriseLibrary.Data;
 using Fendelor.Parsing;
 
 

@@ -25,10 +25,9 @@ namespace Fendelor.Processes
 			if (!proc.HasExited)
 			{
 				proc.Kill();
+				proc.WaitForExit();
 			}
 
-			// After Kill, ExitCode may not be available yet, since there is no wait for the
-			// process to finish exiting.
 			return new Pair<bool, string>(proc.ExitCode == 0, outPutString);
 		}
 
@@ -56,6 +55,7 @@ namespace Fendelor.Processes
 			// returns an empty string.
 			proc.StartInfo.RedirectStandardOutput = !showWindow;
 			proc.Start();
+			System.Threading.Tasks.Task<string> output = null;
 
 			if (timeout <= 0)
 			{
@@ -65,6 +65,8 @@ namespace Fendelor.Processes
 			}
 			else
 			{
+				// Output is read while waiting, so a child that fills the pipe is not blocked.
+				output = showWindow ? null : proc.StandardOutput.ReadToEndAsync();
 				int remaining = timeout;
 				// Polls once per second, so the limit is counted in whole seconds; a timeout of 5
 				// waits about 5 seconds.
@@ -79,9 +81,7 @@ namespace Fendelor.Processes
 			{
 				if (!showWindow)
 				{
-					// A child that fills the redirected output buffer can block before exiting
-					// while this loop waits.
-					outPutString = proc.StandardOutput.ReadToEnd();
+					outPutString = output.Result;
 				}
 				return outPutString;
 			}

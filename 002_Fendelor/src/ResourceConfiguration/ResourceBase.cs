@@ -125,6 +125,11 @@ namespace Fendelor.ResourceConfiguration
 
 					// Get the index of the first comma ","
 					int commaLocation = resourceName.IndexOf(',');
+					if (commaLocation == -1)
+					{
+						// Without a resource key the lookup gives the "[ARG-EXCEPTION]" marker.
+						return GetResource(resourceName.Trim(), null);
+					}
 
 					// Get the first value from the expression which will be the class key
 					classKey = resourceName.Substring(0, commaLocation);
@@ -136,18 +141,19 @@ namespace Fendelor.ResourceConfiguration
 					// there is a default value that they would like to set the resource to...default is [NOT FOUND]
 					int expCommaLocation = resxResourceKey.IndexOf(',');
 
-					// With a third part, as in "Page, Title, Hello", the text after the second
-					// comma is returned and no lookup is made.
+					string defaultValue = null;
 					if (expCommaLocation != -1)
 					{
 						//Get the default value and reset the resource to only contain the proper subvalue.
-						expression = resxResourceKey.Substring(expCommaLocation + 1);
+						defaultValue = resxResourceKey.Substring(expCommaLocation + 1).Trim();
 						resxResourceKey = resxResourceKey.Substring(0, expCommaLocation);
 					}
-					else
+
+					// Keys are trimmed, so spaces after commas are allowed.
+					expression = GetResource(classKey.Trim(), resxResourceKey.Trim());
+					if (defaultValue != null && expression == "[NOT FOUND]")
 					{
-						// Keys are trimmed, so spaces after commas are allowed.
-						expression = GetResource(classKey.Trim(), resxResourceKey.Trim());
+						expression = defaultValue;
 					}
 				}
 			}

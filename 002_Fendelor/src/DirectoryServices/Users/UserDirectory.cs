@@ -240,7 +240,7 @@ namespace Fendelor.DirectoryServices.Users
 
 						// Each member is a COM object wrapped in a new DirectoryEntry and disposed
 						// at the end of its iteration.
-						foreach (object member in dirEntry.Invoke("Members", null))
+						foreach (object member in (System.Collections.IEnumerable)dirEntry.Invoke("Members", null))
 						{
 							userDirEntry = new DirectoryEntry(member);
 
@@ -295,7 +295,7 @@ namespace Fendelor.DirectoryServices.Users
 
 					DirectoryEntry userDirEntry;
 
-					foreach (object member in dirEntry.Invoke("Members", null))
+					foreach (object member in (System.Collections.IEnumerable)dirEntry.Invoke("Members", null))
 					{
 						userDirEntry = new DirectoryEntry(member);
 
@@ -354,7 +354,7 @@ namespace Fendelor.DirectoryServices.Users
 
 					DirectoryEntry userDirEntry;
 
-					foreach (object member in dirEntry.Invoke("Members", null))
+					foreach (object member in (System.Collections.IEnumerable)dirEntry.Invoke("Members", null))
 					{
 						userDirEntry = new DirectoryEntry(member);
 
