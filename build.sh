@@ -5,8 +5,10 @@ set -eu
 cd "$(dirname "$0")"
 dotnet build Fendelor.slnx -nologo -v quiet
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+# Tests keep their own registry and event log folders.
+export MONO_REGISTRY_PATH="$PWD/bin/registry" MONO_EVENTLOG_TYPE="local:$PWD/bin/eventlog"
 status=0
 mono "$runner" bin/*.Tests/*.Tests.dll -noshadow -parallel none | tee bin/test-output.txt || status=$?
-grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' bin/test-output.txt |
+grep -oE 'Total: +[0-9]+, Errors: +[0-9]+, Failed: +[0-9]+' bin/test-output.txt |
   awk -F'[:,] *' '{t+=$2; e+=$4; f+=$6} END {print "tests: " (t-e-f) " passed, " (e+f) " failed"}'
 exit $status
