@@ -1,0 +1,27 @@
+using System;
+using Fendelor.DirectoryServices.Users;
+using Fendelor.Security;
+using Xunit;
+
+namespace Fendelor.Tests
+{
+    /// <summary>The branches that run before the Windows host call (ADSI, LogonUser).</summary>
+    public class WindowsHostTests
+    {
+        [Fact]
+        public void PasswordExpiryNeedsADomainQualifiedName()
+        {
+            Assert.Equal(-1, UserDirectory.GetPasswordExpirationDaysLeft("alice"));
+        }
+
+        [Fact]
+        public void ImpersonationRejectsMissingCredentialsAndFailsWithoutLogonUser()
+        {
+            using (UserImpersonator impersonator = new UserImpersonator())
+            {
+                Assert.Throws<ArgumentException>(() => impersonator.Impersonate("alice", ""));
+                Assert.False(impersonator.Impersonate(@"DOMAIN\alice", "secret"));
+            }
+        }
+    }
+}
