@@ -33,13 +33,12 @@ namespace Fendelor.Configuration.IIS
         {
             get
             {
-                // Detection runs once, on the first read of this property. _iisVersion is set only
-                // here, so until then it is 0 and appliesToVersion matches only items with Version
-                // 0.
+                // Detection runs once, on the first read of this property; appliesToVersion reads
+                // it first, so _iisVersion is known before any item is filtered.
                 if (_manager == null)
                 {
                     object value = null;
-                    if (RegistryManager.RegistryKeyValueExists("Software\\Microsoft\\InetStp", "VersionString", ref value))
+                    if (RegistryManager.RegistryKeyValueExists("Software\\Microsoft\\InetStp", "VersionString", out value))
                     {
                         string versionString = (string)value;
                         // This is a substring test, and "7" is checked before "6". For example,
@@ -378,6 +377,11 @@ namespace Fendelor.Configuration.IIS
                         // serial is compared with CertSerial ignoring case.
                         hashAssigned = (certificates != null && certificates.Count > 0
                             && String.Compare(((X509Certificate2)certificates[0]).SerialNumber, webSite.CertSerial, StringComparison.InvariantCultureIgnoreCase) == 0);
+
+                        // Otherwise the certificate that CertSerial names is bound.
+                        X509Certificate2Collection named = store.Certificates.Find(X509FindType.FindBySerialNumber, webSite.CertSerial, false);
+                        if (!hashAssigned && named.Count > 0)
+                            str = named[0].Thumbprint;
                     }
 
                     // When no CertSerial is given, the existing hash is always written back
@@ -414,7 +418,7 @@ namespace Fendelor.Configuration.IIS
         {
             // Version 0 means the item applies to every IIS version. Any other value must equal
             // the detected version.
-            return version == 0 || version == _iisVersion;
+            return version == 0 || (manager != null && version == _iisVersion);
         }
 
         /// <summary>

@@ -2,10 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
-using Fendelor.ServiceModel.Contracts.Lib;
 using Microsoft.Web.Administration;
 using Fendelor.Parsing;
-using Fendelor.ServiceModel.Logging;
 
 namespace Fendelor.Configuration.IIS.Managers
 {
@@ -365,7 +363,7 @@ namespace Fendelor.Configuration.IIS.Managers
 		public void SetContentExpiration(WebVirtualDirectory parent, WebDirectory directory)
 		{
 			// don't do anything if we shouldn't set cache control
-			if (directory.CacheControl == WebDirectoryCacheControl.DontSet)
+			if (directory.CacheControl == WebDirectoryCacheControl.NoControl)
 			{
 				return;
 			}
