@@ -229,8 +229,8 @@ namespace Fendelor.InstallManager.InstallTool
                         throw new Exception("Variables is in wrong format.  Must be name=value, name2=value...");
                     }
 
-                    string name = pair[0];
-                    string value = pair[1];
+                    string name = pair[0].Trim();
+                    string value = pair[1].Trim();
                     if (variables.ContainsKey(name))
                     {
                         throw new Exception(string.Format("Redefinition of variable {0}.", name));

@@ -90,7 +90,7 @@ namespace Fendelor.InstallManager.InstallTool
             // NullReferenceException.
             if (ScriptEvent != null)
                 ScriptEvent(eventType, message);
-            _logWrap.Log(message, LogSeverity.Info, LogCategory.Functionality);
+            _logWrap.Log(message, LogSeverity.Information, LogCategory.Functionality);
         }
         /// <summary>
         /// Only the rollback manager is released; the logger and event subscriptions are left as

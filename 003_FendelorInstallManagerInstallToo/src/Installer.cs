@@ -150,6 +150,8 @@ namespace Fendelor.InstallManager.InstallTool
                 if (!string.IsNullOrEmpty(config.InitialScriptPath))
                 {
                     InstallUtility.ValidateFile(config.InitialScriptPath);
+                    // Made absolute before the current directory moves to the script's folder.
+                    config.InitialScriptPath = Path.GetFullPath(config.InitialScriptPath);
                     string scriptDirectory = Path.GetDirectoryName(config.InitialScriptPath);
 
                     if (!string.IsNullOrEmpty(scriptDirectory))
@@ -214,15 +216,22 @@ namespace Fendelor.InstallManager.InstallTool
         {
             using (XmlReader reader = GetInstallerScriptReader())
             {
-                while (reader.Read())
+                // ReadOuterXml leaves the reader on the node after the element, which may be the
+                // next element, so the reader only moves on by itself past other nodes.
+                reader.Read();
+                while (!reader.EOF)
                 {
                     if (reader.NodeType != XmlNodeType.Element)
+                    {
+                        reader.Read();
                         continue;
+                    }
 
                     switch (reader.Name.ToLower())
                     {
                         case "executionscript":
                             //allow executionscript to be optional
+                            reader.Read();
                             continue;
                         case "section":
                             if (!TryParsePackage(reader.ReadOuterXml()))
@@ -292,10 +301,6 @@ namespace Fendelor.InstallManager.InstallTool
                             {
                                 parameterTagEncountered = true;
                             }
-                            else if (Regex.IsMatch(line, parameterTagEndRegex))
-                            {
-                                parameterTagEncountered = false;
-                            }
 
                             if (!parameterTagEncountered)
                             {
@@ -320,6 +325,13 @@ namespace Fendelor.InstallManager.InstallTool
                                     line = line.Insert(bracketIndex, lineNumberAttrib);
                                 }
                             }
+                        }
+
+                        // A closing parameters tag matches no opening-tag pattern above, so it
+                        // is checked on every line.
+                        if (Regex.IsMatch(line, parameterTagEndRegex))
+                        {
+                            parameterTagEncountered = false;
                         }
 
                         sw.WriteLine(line);

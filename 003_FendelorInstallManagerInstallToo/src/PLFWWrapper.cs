@@ -1,6 +1,5 @@
 using System;
 using System.Runtime.InteropServices;
-using LogTool = LM.Logging.LogTool;
 
 namespace Fendelor.InstallManager.InstallTool
 {

@@ -29,12 +29,14 @@ namespace Fendelor.InstallManager.InstallTool
                 using (MemoryStream xmlStream = new MemoryStream(Encoding.UTF8.GetBytes(xml)))
                 {
                     XmlReader reader = XmlReader.Create(xmlStream);
-                    while (reader.Read())
+                    reader.Read();
+                    while (!reader.EOF)
                     {
-                        // ReadOuterXml consumes the whole element and moves the reader past it, so
-                        // only top-level elements of the fragment reach the switch.
+                        // ReadOuterXml consumes the whole element and leaves the reader on the
+                        // node after it, so only top-level elements of the fragment reach the switch.
                         if (!reader.IsStartElement() && !reader.IsEmptyElement)
                         {
+                            reader.Read();
                             continue;
                         }
 

@@ -106,7 +106,7 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
 
             // Only explicit rules are read, with accounts given as NTAccount names. The read
             // happens even when CanWrite is false.
-            RegistryAccessRuleCollection rules = key.GetAccessControl().GetAccessRules(true, false, typeof(NTAccount));
+            AuthorizationRuleCollection rules = key.GetAccessControl().GetAccessRules(true, false, typeof(NTAccount));
 
             foreach (RegistryAccessRule rule in rules)
             {

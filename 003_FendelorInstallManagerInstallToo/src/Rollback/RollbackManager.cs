@@ -79,11 +79,17 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
 
             // The XML is parsed eagerly, so malformed input throws here rather than when rollback
             // is written.
-            using (XmlReader reader = XmlReader.Create(new StringReader(xml)))
+            // The inner XML of customrollback may hold several elements, so it is read as a
+            // fragment; ReadFrom leaves the reader on the node after the one it read.
+            using (XmlReader reader = XmlReader.Create(new StringReader(xml), new XmlReaderSettings { ConformanceLevel = ConformanceLevel.Fragment }))
             {
-                while (reader.Read())
+                reader.MoveToContent();
+                while (!reader.EOF)
                 {
-                    nodes.Add(XNode.ReadFrom(reader));
+                    if (reader.NodeType == XmlNodeType.Element)
+                        nodes.Add(XNode.ReadFrom(reader));
+                    else
+                        reader.Read();
                 }
             }
 

@@ -2,7 +2,6 @@ using System;
 using System.Data.SqlClient;
 using Fendelor.InstallManager.InstallTool.Utility;
 using System.Data;
-using Fendelor.InstallManager.InstallTool.InstStatement;
 
 namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 {

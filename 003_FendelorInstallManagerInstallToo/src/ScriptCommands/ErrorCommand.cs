@@ -19,7 +19,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
         public ErrorCommand(string xml, InstallToolContext context)
             : base(context)
         {
-            _installtype = eInstallType.Directory;
+            _installtype = eInstallType.Error;
             
             ParseXML(xml);
         }

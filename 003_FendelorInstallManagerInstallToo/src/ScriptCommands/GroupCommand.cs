@@ -4,9 +4,7 @@ using System.Security.Cryptography;
 using System.Security.AccessControl;
 using Fendelor.InstallManager.InstallTool.Utility;
 using Microsoft.Win32;
-using Fendelor.InstallManager.InstallTool.Exceptions;
 using Fendelor.InstallManager.InstallTool.ElementFactories;
-using Fendelor.InstallManager.InstallTool.PEInfo;
 using Fendelor.InstallManager.InstallTool.Rollback;
 using System.Text.RegularExpressions;
 

@@ -9,10 +9,8 @@ using System.Security.Cryptography;
 using System.Security.AccessControl;
 using Fendelor.InstallManager.InstallTool.Utility;
 using Microsoft.Win32;
-using Fendelor.InstallManager.InstallTool.Exceptions;
 using System.Diagnostics;
 using Fendelor.InstallManager.InstallTool.ElementFactories;
-using Fendelor.InstallManager.InstallTool.PEInfo;
 using Fendelor.InstallManager.InstallTool.Rollback;
 using System.DirectoryServices;
 using System.ServiceProcess;
@@ -79,7 +77,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 			// the others fall back to Equal.
 			get
 			{
-				switch (Type)
+				switch (Type.ToLower())
 				{
 					case "file":
 						switch (GetParam("cType").ToLower())

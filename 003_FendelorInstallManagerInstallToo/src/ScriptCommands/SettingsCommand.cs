@@ -110,6 +110,35 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             Context.VariableManager.SetVariable(VarOut, val );
         }
 
+        /// <summary>
+        /// Writes the value under the key into the appSettings of the source .config file, or of
+        /// this program's own config, where a later get reads it.
+        /// </summary>
+        private void SetAppSetting()
+        {
+            System.Configuration.Configuration cfg;
+            if (Source != string.Empty)
+            {
+                InstallUtility.ValidateFile(Source, LineNumber);
+                cfg = ConfigurationManager.OpenMappedExeConfiguration(new ExeConfigurationFileMap() { ExeConfigFilename = Source }, ConfigurationUserLevel.None);
+            }
+            else
+            {
+                cfg = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None);
+            }
+
+            if (cfg.AppSettings.Settings[Name] == null)
+            {
+                cfg.AppSettings.Settings.Add(Name, Value);
+            }
+            else
+            {
+                cfg.AppSettings.Settings[Name].Value = Value;
+            }
+            cfg.Save(ConfigurationSaveMode.Modified);
+            ConfigurationManager.RefreshSection("appSettings");
+        }
+
         protected string Source
         {
             get { return GetParam("source"); }

@@ -2,7 +2,6 @@ using System;
 using System.Text;
 using System.Data.SqlClient;
 using Fendelor.InstallManager.InstallTool.Utility;
-using Fendelor.InstallManager.InstallTool.InstStatement;
 
 namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 {
@@ -129,22 +128,13 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 
         private bool GetServiceAccountPassword()
         {
-            string serial = RegistryUtility.GetRegData(HiveType.LocalMachine, @"SOFTWARE\DraroRo", "Serial", false);
-            string p = RegistryUtility.GetRegData(HiveType.LocalMachine, @"SOFTWARE\DraroRo\Update Server", "ServicePassword", false);
-            
+            string password = InstallUtility.GetServiceAccountPassword(false);
+
             // An empty or missing stored value leaves the variable unset, and the false result is
             // ignored by Start.
-            if (p != null && p.Trim().Length > 0)
+            if (password != null)
             {
-                // The serial's dashes are removed before it is used as the key bytes.
-                byte[] baSerial = System.Text.Encoding.ASCII.GetBytes(serial.Replace("-", string.Empty));
-                byte[] baPassword = Convert.FromBase64String(p);
-                // The output buffer is the same length as the input, and its bytes are read as
-                // UTF-16 text.
-                byte[] buffer = new byte[baPassword.Length];
-
-                PLFWWrapper.decryptBuf(baPassword, buffer, (uint)baPassword.Length, baSerial);
-                Context.VariableManager.SetVariable(Name.ToLower(), System.Text.Encoding.Unicode.GetString(buffer));
+                Context.VariableManager.SetVariable(Name.ToLower(), password);
                 return true;
             } // if...
             return false;

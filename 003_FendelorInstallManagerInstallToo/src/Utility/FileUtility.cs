@@ -60,12 +60,12 @@ namespace Fendelor.InstallManager.InstallTool.Utility
 
         public static string GetDirectoryName(string directoryPath)
         {
-            if (directoryPath.EndsWith("\\"))
+            if (directoryPath.EndsWith(Path.DirectorySeparatorChar.ToString()))
             {
                 directoryPath = directoryPath.Substring(0, directoryPath.Length - 1);
             }
 
-            int backslashIndex = directoryPath.LastIndexOf('\\');
+            int backslashIndex = directoryPath.LastIndexOf(Path.DirectorySeparatorChar);
             if (backslashIndex != -1)
             {
                 directoryPath = directoryPath.Substring(backslashIndex + 1, directoryPath.Length - backslashIndex - 1);

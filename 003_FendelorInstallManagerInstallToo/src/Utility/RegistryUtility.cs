@@ -3,7 +3,6 @@ using System.IO;
 using Microsoft.Win32;
 using System.Security.AccessControl;
 using System.Security.Principal;
-using LM.Logging;
 
 namespace Fendelor.InstallManager.InstallTool.Utility
 {
@@ -19,7 +18,7 @@ namespace Fendelor.InstallManager.InstallTool.Utility
 			WindowsArchitecture windowsArch = ExecutionEnvironment.WindowsArchitecture;
 			string ret = null;
 
-			if (mode == RegistryMode.Default )
+			if (mode == RegistryMode.Auto )
 			{
 				ret = subkey;
 			}
