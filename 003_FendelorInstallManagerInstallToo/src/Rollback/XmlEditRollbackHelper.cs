@@ -60,8 +60,7 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
                     }
 
                     // The first child is restored Before its sibling and any other node After its
-                    // sibling. The path and the insert type must agree on which node they refer
-                    // to.
+                    // sibling.
                     if (nodeIndex == 0)
                     {
                         insertType = ElementFactories.XmlEditElementFactory.InsertType.Before;
@@ -72,16 +71,19 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
                     }
                 }
 
-                string xpath;
                 string outerXml;
 
-                xpath = Utility.XmlUtility.GetXPathToNode(node);
+                // The node is put back into its parent, before its next sibling or after its
+                // previous one; that node's path is taken at commit, once the node is removed.
+                XmlNode reference = insertType == ElementFactories.XmlEditElementFactory.InsertType.Before ? node.NextSibling
+                    : insertType == ElementFactories.XmlEditElementFactory.InsertType.After ? node.PreviousSibling : parentNode;
                 // The markup is copied before the caller removes the node, so the rollback does
                 // not depend on the live node.
                 outerXml = node.OuterXml;
 
                 instance.Commands.Add(delegate() 
                     {
+                        string xpath = Utility.XmlUtility.GetXPathToNode(reference);
                         ElementFactories.XmlEditElementFactory.AddNode(filename, insertType, outerXml, xpath).WriteTo(RollbackWriter);
                     });
             }

@@ -138,12 +138,14 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             // Extract folder
             using (ZipFile zip = InstallUtility.GetZipFile(Context.Config.ArchivePath, Context.Config.ArchivePassword))
             {
+                // Each file goes straight into its target folder, without its archive folders.
+                zip.FlattenFoldersOnExtract = true;
                 foreach (ZipEntry e in zip)
                 {
                     bool extract = false;
 
-                    string strFiled = Dirname.Replace('/', '\\');
-                    string strFilef= e.FileName.Replace('/', '\\');
+                    string strFiled = Dirname.Replace('/', Path.DirectorySeparatorChar);
+                    string strFilef= e.FileName.Replace('/', Path.DirectorySeparatorChar);
                     // strResult is the entry path with every occurrence of the normalized Dirname
                     // removed, not just a leading prefix, so a Dirname that recurs deeper in the
                     // path is stripped there too.
@@ -172,9 +174,9 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                         strFilef = strFilef.Replace(strFiled, "");
                         if (e.IsDirectory)
                         {
-                            // A bare "\\" is left when the entry is the Dirname folder itself, and
-                            // that root folder is not recreated under Destination.
-                            if (strResult != "\\")
+                            // A bare separator is left when the entry is the Dirname folder itself,
+                            // and that root folder is not recreated under Destination.
+                            if (strResult != Path.DirectorySeparatorChar.ToString())
                             {
                                 //Create the folder if not exist.
                                 string strPath = string.Format("{0}{1}", Destination, strResult);
@@ -189,23 +191,23 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                         else
                         {
                             //Extract specific file to selected path.
-                            string[] file = strResult.Split(new char[] { '\\' });
+                            string[] file = strResult.Split(new char[] { Path.DirectorySeparatorChar });
                             // Replace removes every occurrence of the leaf name, so a parent
                             // folder sharing the file's name is also cut from the target subpath.
                             strResult = strResult.Replace(file[file.Length - 1], "");
 
                             string filename = e.FileName;
+                            string target = Path.Combine(string.Format("{0}{1}", Destination, strResult), Path.GetFileName(filename));
                             RollbackInstance f_ri;
-                            // The rollback records are taken on e.FileName as a path relative to
-                            // the working directory, not on the extracted location under
+                            // The rollback records are taken on the extracted location under
                             // Destination.
-                            if (File.Exists(filename))
+                            if (File.Exists(target))
                             {
-                                f_ri = Context.Rollback.FileOps.RestoreFileOnRollback(filename);
+                                f_ri = Context.Rollback.FileOps.RestoreFileOnRollback(target);
                             }
                             else
                             {
-                                f_ri = Context.Rollback.FileOps.DeleteFileOnRollback(filename);
+                                f_ri = Context.Rollback.FileOps.DeleteFileOnRollback(target);
                             }
 
                             // The entry is selected by its own name and directory inside the

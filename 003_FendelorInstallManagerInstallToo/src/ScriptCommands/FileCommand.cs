@@ -443,6 +443,8 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 		{
 			using (ZipFile zipFile = InstallUtility.GetZipFile(Context.Config.ArchivePath, Context.Config.ArchivePassword))
 			{
+				// Each file goes straight into destinationPath, without its archive folders.
+				zipFile.FlattenFoldersOnExtract = true;
 				foreach (ZipEntry entry in zipFile.Entries)
 				{
 					if (!entry.IsDirectory)
@@ -466,7 +468,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 								// e.g. "bin/x86" under source "bin" gives "/x86", turned into
 								// "\x86".
 								int endIndex = archiveFileDirectory.Length - embeddedSourceDirectory.Length;
-								string destinationDirectory = archiveFileDirectory.Substring(embeddedSourceDirectory.Length, endIndex).Replace('/', '\\');
+								string destinationDirectory = archiveFileDirectory.Substring(embeddedSourceDirectory.Length, endIndex).Replace('/', Path.DirectorySeparatorChar);
 								string destinationPath = Destination;
 
 								if (string.IsNullOrEmpty(destinationPath))
@@ -475,7 +477,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 								}
 								if (destinationDirectory.Trim() != string.Empty)
 								{
-									destinationPath = destinationPath + "\\" + destinationDirectory;
+									destinationPath = destinationPath + Path.DirectorySeparatorChar + destinationDirectory;
 								}
 
 								string archive_filename = Path.GetFileName(entry.FileName);
@@ -582,8 +584,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 			InstallUtility.ValidateFile(Source, LineNumber);
 			using (ZipFile zipFile = InstallUtility.GetZipFile(Context.Config.ArchivePath, Context.Config.ArchivePassword))
 			{
-				// An empty Destination adds the file at the archive root; the archive is not saved
-				// in this method.
+				// An empty Destination adds the file under its own folder path.
 				if (Destination == string.Empty)
 				{
 					zipFile.AddFile(Source);
@@ -592,6 +593,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 				{
 					zipFile.AddFile(Source, Destination);
 				}
+				zipFile.Save();
 			}
 			return;
 		}

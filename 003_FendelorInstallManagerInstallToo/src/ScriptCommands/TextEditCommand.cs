@@ -80,7 +80,9 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                         if (!String.IsNullOrEmpty(NewFile))
                         {
                             string newFilePath = Path.Combine(DirName, NewFile);
-                            rollbackInstance = Context.Rollback.FileOps.DeleteFileOnRollback(newFilePath);
+                            rollbackInstance = File.Exists(newFilePath)
+                                ? Context.Rollback.FileOps.RestoreFileOnRollback(newFilePath)
+                                : Context.Rollback.FileOps.DeleteFileOnRollback(newFilePath);
                             File.WriteAllText(newFilePath, fileContent);
                         }
                         else

@@ -23,8 +23,8 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
         public override void Start()
         {
             InstallUtility.ValidateParameter(Action, "action", LineNumber);
-            InstallUtility.ValidateParameter(ZipFilename, "zipfile", LineNumber);
-            InstallUtility.ValidateParameter(Dirname, "dirname", LineNumber);
+            InstallUtility.ValidateParameter(GetParam("zipfile"), "zipfile", LineNumber);
+            InstallUtility.ValidateParameter(GetParam("dirname"), "dirname", LineNumber);
 
             switch (Action.ToLower())
             {
@@ -45,7 +45,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
         private void Zip()
         {
             InstallUtility.ValidateDirectory(Dirname, LineNumber);
-            string dirname = Path.GetFullPath(Dirname).TrimEnd(Path.DirectorySeparatorChar);
+            string dirname = Dirname.TrimEnd(Path.DirectorySeparatorChar);
             Rollback.RollbackInstance rollback = File.Exists(ZipFilename)
                 ? Context.Rollback.FileOps.RestoreFileOnRollback(ZipFilename)
                 : Context.Rollback.FileOps.DeleteFileOnRollback(ZipFilename);
@@ -90,9 +90,12 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             rollback.Commit();
         }
 
+        /// <summary>
+        /// Full paths, so that rollback finds the files from whatever folder it runs in.
+        /// </summary>
         private string ZipFilename
         {
-            get { return GetParam("zipfile"); }
+            get { return Path.GetFullPath(GetParam("zipfile")); }
         }
 
         private string ZipPassword
@@ -102,7 +105,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 
         private string Dirname
         {
-            get { return GetParam("dirname"); }
+            get { return Path.GetFullPath(GetParam("dirname")); }
         }
 
         private string FilePattern
