@@ -6,6 +6,7 @@ cd "$(dirname "$0")"
 dotnet build Fendelor.slnx -nologo -v quiet
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 # Tests keep their own registry and event log folders.
+rm -rf bin/registry bin/eventlog
 export MONO_REGISTRY_PATH="$PWD/bin/registry" MONO_EVENTLOG_TYPE="local:$PWD/bin/eventlog"
 status=0
 mono "$runner" bin/*.Tests/*.Tests.dll -noshadow -parallel none | tee bin/test-output.txt || status=$?

@@ -65,9 +65,9 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
 
             if (CanWrite)
             {
-                // value.ToString() runs only when the command is invoked, so the value is read at
-                // write time and a null value throws then.
-                result.Commands.Add(() => RegistryElementFactory.AddValue(hive, keyname, valueName, value.ToString(), kind).WriteTo(RollbackWriter));
+                // The value is turned into script text only when the command is invoked, so a null
+                // value throws then.
+                result.Commands.Add(() => RegistryElementFactory.AddValue(hive, keyname, valueName, RegistryUtility.ValueToData(value), kind).WriteTo(RollbackWriter));
             }
 
             return result;

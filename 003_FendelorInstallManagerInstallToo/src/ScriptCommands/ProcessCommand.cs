@@ -198,7 +198,8 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 
             InstallUtility.ValidateFile(Command, LineNumber);
 
-            startInfo.FileName = Command;
+            // With an engine, the engine runs and the command goes ahead of its arguments.
+            startInfo.FileName = GetParam("engine") != string.Empty ? GetParam("engine") : Command;
 
             // Backslash-escaped spaces and escaped quotes followed by a space are unescaped, so
             // "a\ b" reaches the process as "a b".
@@ -235,14 +236,11 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                         _process.WaitForExit(1000);
                         throw new Exception(ErrorString("Process timed out"));
                     }
-
-                    // Rollback is registered in both branches only after the wait, so a
-                    // synchronous process that finished still gets a stop entry keyed by its old
-                    // id.
-                    Context.Rollback.ProcessOps.StopProcessOnRollback(_process.Id).Commit();
                 }
                 else
                 {
+                    // Only a process left running can be stopped on rollback; a finished one's
+                    // id may belong to another process by then.
                     Context.Rollback.ProcessOps.StopProcessOnRollback(_process.Id).Commit();
                 }
 

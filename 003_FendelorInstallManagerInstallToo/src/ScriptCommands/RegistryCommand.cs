@@ -224,15 +224,15 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             // data.
             if (orig == null)
             {
-                subrb.Add(Context.Rollback.RegistryOps.DeleteRegistryValueOnRollback(hive, fullyqualifiedname, name));
+                subrb.Add(Context.Rollback.RegistryOps.DeleteRegistryValueOnRollback(hive, subkey, name));
             }
             else
             {
-                subrb.Add(Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, fullyqualifiedname, name, orig, kind));
+                subrb.Add(Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, name, orig));
             }
 
             // Do the set
-            Registry.SetValue(fullyqualifiedname, name, data, kind);
+            Registry.SetValue(fullyqualifiedname, name, RegistryUtility.DataToValue(data, kind), kind);
 
             subrb.Commit();
         }

@@ -17,7 +17,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
         /// <summary>
         /// A reference to a variable in attribute text: %name%. An unknown name is left as written.
         /// </summary>
-        private static readonly Regex VariableReference = new Regex(@"%(\w+)%");
+        private static readonly Regex VariableReference = new Regex(@"%([\w.]+)%");
 
         protected eInstallType _installtype;
         protected string _name = string.Empty;

@@ -9,8 +9,8 @@ namespace Fendelor.InstallManager.InstallTool.Utility
 	public class RegistryUtility
 	{
 		/// <summary>
-		/// Returns the subkey to open for the requested registry view. SearchBoth returns null when
-		/// the key exists as given, and the 32-bit form only when just that form exists.
+		/// Returns the subkey to open for the requested registry view. SearchBoth returns the key as
+		/// given when it exists, and the 32-bit form only when just that form exists.
 		/// </summary>
 		public static string AdjustKey( HiveType hive, string subkey,RegistryMode mode)
 		{
@@ -54,6 +54,7 @@ namespace Fendelor.InstallManager.InstallTool.Utility
 			{
 				RegistryKey regKey = ( hive == HiveType.CurrentUser ) ? Registry.CurrentUser : Registry.LocalMachine;
 				// The key returned by OpenSubKey here is never closed.
+				ret = subkey;
 				if( regKey.OpenSubKey(subkey) == null)
 				{
 					if(windowsArch == WindowsArchitecture.x64 )
@@ -247,11 +248,42 @@ namespace Fendelor.InstallManager.InstallTool.Utility
 		}
 
 		/// <summary>
-		/// Every value is treated as a string whatever the argument is.
+		/// The kind that holds a value of the object's type; String for any other type.
 		/// </summary>
 		public static RegistryValueKind ObjectToValueKind(object value)
 		{
+			if (value is byte[]) return RegistryValueKind.Binary;
+			if (value is string[]) return RegistryValueKind.MultiString;
+			if (value is int) return RegistryValueKind.DWord;
+			if (value is long) return RegistryValueKind.QWord;
 			return RegistryValueKind.String;
+		}
+
+		/// <summary>
+		/// Script text for registry data: binary as hex digits, a multi-string as its strings
+		/// joined by commas, anything else as its text. DataToValue reads it back.
+		/// </summary>
+		public static string ValueToData(object value)
+		{
+			if (value is byte[]) return BitConverter.ToString((byte[])value).Replace("-", string.Empty);
+			if (value is string[]) return string.Join(",", (string[])value);
+			return value.ToString();
+		}
+
+		public static object DataToValue(string data, RegistryValueKind kind)
+		{
+			switch (kind)
+			{
+				case RegistryValueKind.Binary:
+					byte[] bytes = new byte[data.Length / 2];
+					for (int i = 0; i < bytes.Length; i++)
+						bytes[i] = Convert.ToByte(data.Substring(2 * i, 2), 16);
+					return bytes;
+				case RegistryValueKind.MultiString:
+					return data.Split(',');
+				default:
+					return data;
+			}
 		}
 
 		public static void AddSecurity(RegistryKey key, string account, RegistryRights rights, AccessControlType accessControlType)
