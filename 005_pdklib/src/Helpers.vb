@@ -28,7 +28,7 @@ Public Module Helpers
         Return verInfo
     End Function
 
-    Public Sub DoKey(ByRef Packager, ByRef PackageKey As String, ByRef ObsKey As Integer)
+    Public Sub DoKey(ByRef Packager As Object, ByRef PackageKey As String, ByRef ObsKey As Integer)
         Dim deapp As String
         Dim tmpkey As String
         Dim tmpint As Integer
@@ -810,7 +810,7 @@ L0:
         WriteDebugLog(False, "Returning OSID for: " & OSName & "  ID: " & GetPkgOSID)
     End Function
 
-    Public Function GetAssocBulletinID(ByRef session As Session, ByRef ReportID) As Integer
+    Public Function GetAssocBulletinID(ByRef session As Session, ByRef ReportID As Object) As Integer
         Dim rst As Recordset
         GetAssocBulletinID = 0
         rst = SQLCommand(session, "spPDK_GetReports @ReportID=" & Str(ReportID) & ", @SearchField='Report_ID'")
@@ -820,7 +820,7 @@ L0:
         rst = Nothing
     End Function
 
-    Public Function GetBulletinGUID(ByRef session As Session, ByRef BulletinID) As String
+    Public Function GetBulletinGUID(ByRef session As Session, ByRef BulletinID As Object) As String
         Dim rst As Recordset
         GetBulletinGUID = ""
         rst = SQLCommand(session, "spPDK_GetBulletins @Bulletin_ID=" & Str(BulletinID) & ", @SearchField='Bulletin_ID'")
@@ -844,7 +844,7 @@ L0:
         rst = Nothing
     End Function
 
-    Public Function GetBulletinName(ByRef session As Session, ByRef BulletinID) As String
+    Public Function GetBulletinName(ByRef session As Session, ByRef BulletinID As Object) As String
         Dim rst As Recordset
         GetBulletinName = ""
         rst = SQLCommand(session, "spPDK_GetBulletins @Bulletin_ID=" & BulletinID & ", @SearchField='Bulletin_ID'")
@@ -1059,7 +1059,7 @@ errHandler:
         fs.Read(bytes, 0, bytes.Length)
         fs.Close()
 
-        Dim crc As New Checksums.Crc32()
+        Dim crc As New Checksum.Crc32()
         crc.Reset()
         crc.Update(bytes)
 
@@ -1742,8 +1742,6 @@ errHandler:
                 ' No mode selected, indicates problem
                 session.AccountType = 0
         End Select
-        ' Overrides for debugging in Visual Studio
-        session.AccountType = 5
     End Sub
 
     Public Function DecodeContents(ByRef Definition As String) As String

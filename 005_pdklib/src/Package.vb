@@ -300,7 +300,7 @@ Public Class Package
         mvarCopyAccountGUID = mvarAccountGUID
         ' On a PL host, account type 5 saves under the fixed all-zero account. A copy made outside
         ' import by account types up to 4 goes to the first account spPDK_GetAccounts returns.
-        If session.AccountType = 5 And IsPLHost() Then
+        If session.AccountType = 5 And IsPLHost Then
             mvarAccountGUID = "00000000-0000-0000-0000-000000000000"
         ElseIf Not importMode And createCopy And session.AccountType <= 4 Then
             oOSRs = SQLCommand(session, "spPDK_GetAccounts")
@@ -352,7 +352,7 @@ Public Class Package
 
         ' ReadOnly is neither sent nor loaded on a PL host, so there the stored flag is left as it
         ' is.
-        If Not IsPLHost() Then
+        If Not IsPLHost Then
             If mvarReadOnly Then
                 strSQL = strSQL & ", @ReadOnly=1"
             Else
@@ -559,7 +559,7 @@ LocalError:
             mvarLastModifiedDate = RSRead(oOSRs, "LastModifiedDate", 2S)
             mvarVersion = RSRead(oOSRs, "Version", 3S)
             mvarAccountGUID = RSRead(oOSRs, "AccountID", 1S)
-            If Not IsPLHost() Then mvarReadOnly = RSRead(oOSRs, "ReadOnly", 4S)
+            If Not IsPLHost Then mvarReadOnly = RSRead(oOSRs, "ReadOnly", 4S)
 
         End If
 
@@ -703,7 +703,7 @@ LocalError:
         Dim oRS As Recordset = Nothing
         Remove = False
 
-        If IsPLHost() = False Then
+        If IsPLHost = False Then
             oRS = SQLCommand(session, "sp_Packages_RemoveFromList @packageList = N'" & SqlEscape(mvarGUID) & "', @accountID = N'" & SqlEscape(mvarAccountGUID) & "'")
             If Not oRS Is Nothing AndAlso oRS.State = 1 AndAlso oRS.EOF = False Then
                 Dim deletedList As String = Trim(RSRead(oRS, "deletedList", 1S))

@@ -619,7 +619,7 @@ ERR_LABEL:
     End Function
 
     Friend Function GetCRC(ByVal filename As String) As Integer
-        Dim crc As New Global.pdklib.pdklib.CRC32
+        Dim crc As New Global.pdklib.CRC32
         Dim hash As Integer
         Dim fs As New FileStream(filename, FileMode.Open)
 
