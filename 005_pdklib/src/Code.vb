@@ -151,7 +151,7 @@ Err0:
       End If
       
       ' Build CVE code file path
-      exportFile = CVEPath & "\" & mvarLabel
+      exportFile = System.IO.Path.Combine(CVEPath, mvarLabel)
       
       ' Initialize stream writer
       sw = New System.IO.StreamWriter(exportFile, False)

@@ -275,7 +275,7 @@ Err_Handler:
                 io.WriteDebugLog(False, msg, "Export")
                 Return False
             End If
-            fullpath = SigPath & "\" & Helpers.TrimGuid(mvarGUID)
+            fullpath = System.IO.Path.Combine(SigPath, Helpers.TrimGuid(mvarGUID))
             Dim sw As New StreamWriter(fullpath, False)
             Try
                 sw.WriteLine(mvarGUID)

@@ -221,7 +221,7 @@ L0:
     Public Function AddSlash(ByRef PathStr As String) As String
 
         AddSlash = PathStr
-        If InStrRev(PathStr, "\") <> Len(PathStr) Then AddSlash = PathStr & "\"
+        If InStrRev(PathStr, System.IO.Path.DirectorySeparatorChar) <> Len(PathStr) Then AddSlash = PathStr & System.IO.Path.DirectorySeparatorChar
 
     End Function
 
@@ -1082,7 +1082,8 @@ errHandler:
         Dim buffer(4096) As Byte
 
         For Each filename As String In System.IO.Directory.GetFiles(path, "*", System.IO.SearchOption.AllDirectories)
-            Dim entry As New ZipEntry(System.IO.Path.GetFileName(filename))
+            ' Entries keep their path below the folder, so DecompressDirectory rebuilds the tree.
+            Dim entry As New ZipEntry(ZipEntry.CleanName(filename.Substring(path.Length).TrimStart(System.IO.Path.DirectorySeparatorChar)))
 
             entry.DateTime = DateTime.Now
             zs.PutNextEntry(entry)

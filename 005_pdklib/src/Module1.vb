@@ -353,7 +353,7 @@ L0:
         End If
     End Function
 
-    Public Function RunSQLUpdate(ByRef strUpdate As String) As String
+    Public Function RunSQLUpdate(ByRef session As Session, ByRef strUpdate As String) As String
         On Error GoTo L0
 
         Dim sts As String
@@ -367,7 +367,11 @@ L0:
         b = False
         b = True
 
+        ' Each batch between GO lines runs in turn; a failed batch ends the update.
         For j = 0 To UBound(sqls)
+            If Trim(sqls(j)) <> "" AndAlso SQLCommand(session, sqls(j), True) Is Nothing Then
+                Err.Raise(vbObjectError + 1, "RunSQLUpdate", "The update failed at batch " & (j + 1) & ".")
+            End If
         Next
 
         RunSQLUpdate = sts
@@ -396,6 +400,7 @@ L0:
                 WriteDebugLog(False, "Reconnecting to server...state(" + session.conn.State.ToString() + ")", "SQLConnect")
                 SQLConnect(session)
             End If
+            goodExec = session.conn.State = ADODB.ObjectStateEnum.adStateOpen
 
             If goodExec Then
                 session.conn.CursorLocation = ADODB.CursorLocationEnum.adUseClient

@@ -125,6 +125,7 @@ err_LoadPLF:
 		End If
 		ChDrive(OldDirectory)
 		ChDir(OldDirectory)
+		SavePLF = True
 		Exit Function
 err_SavePLF:
 		If Err.Source <> "" Then
@@ -200,7 +201,7 @@ err_SavePLF:
 		Class_Initialize_Renamed()
 	End Sub
 	Public Sub Close()
-		Me.Finalize()
+		Class_Terminate_Renamed()
 	End Sub
 	''' <summary>
 	''' Removes the whole working folder, ignoring any errors.

@@ -646,8 +646,8 @@ ErrorHandler:
                 s.WriteLine(mvarLastModifiedBy)
                 s.WriteLine(Helpers.Format(mvarLastModifiedDate, "MM/DD/YYYY hh:mm:ss AM/PM"))
                 s.WriteLine(mvarOSNames)
-                ' Import splits this line on "|" and the package line below on spaces. The two
-                ' helpers must keep producing those separators.
+                ' Import splits this line and the package line below on "|". The two helpers
+                ' must keep producing that separator.
                 s.WriteLine(Helpers.GetReportGuids(session, mvarPreReqIDs))
                 s.WriteLine(Helpers.GetPackageGuids(mvarPackages.List))
                 s.WriteLine(Helpers.Format(mvarVendorDate, "MM/DD/YYYY "))
@@ -843,7 +843,7 @@ ExitAndCleanup:
                     ' Package tokens are file names under the archive folder
                     ' <ArchivePath>\<trimmed patch UID>\PKG. A token with no matching file is
                     ' skipped here but still queued for fixup.
-                    z = Split(D, " ")
+                    z = Split(D, "|")
                     For Each f In z
                         ' as long as the file is in the media file this is all good.
                         PkgPath = Arch.ArchivePath + "\" + Helpers.TrimGuid(Bull.UID) + "\PKG"

@@ -162,8 +162,8 @@ Public Class Patch
             If (session.HasErrorMessage) Then
                 GoTo HandleError
             End If
+            Return True
         End If
-        Return True
 HandleError:
         If (Err.Source <> "") Then
             ErrMsg = "An error occurred attempting to save the bulletin." & vbCrLf

@@ -1,0 +1,80 @@
+Public Class CollectionTests
+    Implements IDisposable
+
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "pdkc-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub CollectionsKeyTheirItems()
+        Dim sigs As New Signatures
+        Dim a As New Signature
+        a.GUID = "{A}"
+        sigs.Add(a)
+        sigs.Add(a)
+        Assert.Equal(1, sigs.Count)
+        For Each s As Signature In sigs.List
+            sigs.Remove(s.GUID)
+        Next
+        Assert.Equal(0, sigs.Count)
+
+        Dim codes As New Codes
+        Dim first As New Code
+        first.Label = "CVE-1"
+        Dim second As New Code
+        second.Label = "CVE-2"
+        codes.Add(first)
+        codes.Add(second)
+        Dim labels As New List(Of String)
+        For Each c As Code In codes
+            labels.Add(c.Label)
+        Next
+        Assert.Equal(New String() {"CVE-1", "CVE-2"}, labels.ToArray())
+        Assert.Same(second, codes.List(1))
+
+        Dim packages As New Packages
+        Dim pkg As New Package
+        pkg.GUID = "{P}"
+        packages.Add(pkg)
+        packages.Add(pkg)
+        Assert.Equal(1, packages.Count)
+        Assert.Same(pkg, packages("{P}"))
+    End Sub
+
+    <Fact>
+    Public Sub CodesAndFingerPrintsExportAndImportTheirFiles()
+        Using server As New RefusingServer
+        Dim session As Session = server.NewSession()
+
+        Dim code As New Code
+        code.Label = "CVE-2024-0001"
+        code.Desc = "Remote <code> execution"
+        code.Text = "details"
+        Assert.True(code.Export(session, Nothing, folder))
+        Dim lines() As String = System.IO.File.ReadAllLines(Path.Combine(folder, "CVE-2024-0001"))
+        Assert.Equal("CVE-2024-0001", lines(1))
+        Assert.Equal(Helpers.EncodeScript("Remote <code> execution"), lines(2))
+
+        Dim back As New Code
+        back.Import(session, Nothing, "CVE-2024-0001", Path.Combine(folder, "CVE-2024-0001"))
+        Assert.Equal("Remote <code> execution", back.Desc)
+        Assert.Equal("details", back.Text)
+
+        Dim fp As New FingerPrint
+        fp.GUID = "{11111111-2222-3333-4444-555555555555}"
+        fp.Definition = "<contents>x</contents>"
+        fp.Name = "file check"
+        Assert.True(fp.Export(session, Nothing, folder))
+        Dim fpBack As New FingerPrint
+        Assert.True(fpBack.Import(session, Nothing, Path.Combine(folder, Helpers.TrimGuid(fp.GUID))))
+        Assert.Equal("<contents>x</contents>", fpBack.Definition)
+        Assert.Equal("file check", fpBack.Name)
+        End Using
+    End Sub
+End Class
