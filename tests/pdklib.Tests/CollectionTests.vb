@@ -45,6 +45,22 @@ Public Class CollectionTests
         packages.Add(pkg)
         Assert.Equal(1, packages.Count)
         Assert.Same(pkg, packages("{P}"))
+
+        Dim prints As New FingerPrints
+        Dim print As New FingerPrint
+        print.GUID = "{F}"
+        prints.Add(print)
+        Assert.Throws(Of ArgumentException)(Sub() prints.Add(print))
+        prints.Remove("{F}")
+        Assert.Equal(0, prints.Count)
+
+        Dim items As New FileItems
+        Dim item As New FileItem
+        item.ID = "7"
+        items.Add(item)
+        items.Add(item)
+        Assert.Equal(1, items.Count)
+        Assert.Same(item, items.List(0))
     End Sub
 
     <Fact>
