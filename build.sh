@@ -4,6 +4,12 @@
 set -eu
 cd "$(dirname "$0")"
 dotnet build Fendelor.slnx -nologo -v quiet
+# pdklib's Windows tools, laid out as under the update server's Path (stubs/sevenzip).
+host=bin/pdk-host
+mkdir -p "$host/Services/ContentWizard/bin" "$host/LCW-Work"
+cp stubs/sevenzip/7za.exe "$host/Services/ContentWizard/bin/"
+cp bin/SfxStub/SfxStub.exe "$host/Services/ContentWizard/bin/7zConModule.sfx"
+cp stubs/sevenzip/SIGNCODE.EXE "$host/LCW-Work/"
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 # Tests keep their own registry and event log folders.
 rm -rf bin/registry bin/eventlog

@@ -101,8 +101,9 @@ Public Module Module1
     Public Declare Function GetVersion Lib "kernel32" () As Integer
     Private Declare Function GetModuleHandle Lib "Kernel" (ByVal lpModuleName As String) As Short
     Private Declare Function GetModuleUsage Lib "Kernel" (ByVal hModule As Short) As Short
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString() As Byte, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
+    ' The strings go in as plain ANSI pointers (LPStr), so that Nothing reaches the function as NULL.
+    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpApplicationName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpKeyName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpString As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpFileName As String) As Integer
+    Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpApplicationName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpKeyName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpDefault As String, ByVal lpReturnedString() As Byte, ByVal nSize As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpFileName As String) As Integer
     Public Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVERSIONINFO) As Integer
     Public Declare Function CreateToolhelpSnapshot Lib "kernel32" Alias "CreateToolhelp32Snapshot" (ByVal lFlags As Integer, ByRef lProcessID As Integer) As Integer
     Public Declare Function ProcessFirst Lib "kernel32" Alias "Process32First" (ByVal hSnapshot As Integer, ByRef uProcess As PROCESSENTRY32) As Integer
@@ -587,9 +588,9 @@ L0:
         p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
 
         ' i is the index of the first quote followed by a space. For "\"C:\t\x.exe\" -a b", i =
-        ' 12, FileName = "\"C:\t\x.exe\"" with its quotes, and Arguments = "-a b". If there is no
+        ' 12, FileName = "C:\t\x.exe" without its quotes, and Arguments = "-a b". If there is no
         ' such pair, i = -1, FileName is empty and Start fails.
-        p.StartInfo.FileName = CmdLine.Substring(0, i + 1)
+        p.StartInfo.FileName = CmdLine.Substring(0, i + 1).Trim(Chr(34))
         p.StartInfo.Arguments = CmdLine.Substring(i + 2)
         p.Start()
         p.WaitForExit()
@@ -813,7 +814,7 @@ L0:
 
         If Not SubKey Is Nothing Then
             ccpath = SubKey.GetValue("Path")
-            ccpath = Path.Combine(ccpath, "Services\ContentWizard\bin\cabarc.exe")
+            ccpath = Path.Combine(ccpath, "Services", "ContentWizard", "bin", "cabarc.exe")
             SubKey.Close()
         End If
 
@@ -842,7 +843,7 @@ L0:
 
         If Not SubKey Is Nothing Then
             zip7Path = SubKey.GetValue("Path")
-            zip7Path = Path.Combine(zip7Path, "Services\ContentWizard\bin\7za.exe")
+            zip7Path = Path.Combine(zip7Path, "Services", "ContentWizard", "bin", "7za.exe")
             SubKey.Close()
         End If
 
@@ -860,8 +861,8 @@ L0:
         If AppPath Is Nothing Then
             AppPath = My.Application.Info.DirectoryPath
 
-            If Microsoft.VisualBasic.Right(AppPath, 1) <> "\" Then
-                AppPath = AppPath & "\"
+            If Microsoft.VisualBasic.Right(AppPath, 1) <> Path.DirectorySeparatorChar Then
+                AppPath = AppPath & Path.DirectorySeparatorChar
             End If
         End If
 
@@ -1346,14 +1347,14 @@ L0:
             If String.IsNullOrEmpty(AppPath) Then
                 AppPath = My.Application.Info.DirectoryPath
 
-                If Microsoft.VisualBasic.Right(AppPath, 1) <> "\" Then
-                    AppPath = AppPath & "\"
+                If Microsoft.VisualBasic.Right(AppPath, 1) <> Path.DirectorySeparatorChar Then
+                    AppPath = AppPath & Path.DirectorySeparatorChar
                 End If
             End If
         End If
 
         If Not String.IsNullOrEmpty(AppPath) Then
-            AppPath = Path.Combine(AppPath, "LCW-Work\")
+            AppPath = Path.Combine(AppPath, "LCW-Work" & Path.DirectorySeparatorChar)
         End If
 
         Return AppPath

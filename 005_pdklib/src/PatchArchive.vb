@@ -42,14 +42,14 @@ Public Class PatchArchive
 		OldDirectory = FileSystem.CurDir()
 		' ChDir does not switch drives by itself, so the drive is changed first. The relative -o
 		' folder below then resolves under the temp root.
-		FileSystem.ChDrive(mvarTemproot)
+		ChDrive(mvarTemproot)
 		FileSystem.ChDir(mvarTemproot)
 		' -aoa overwrites existing files without prompting, so reloading replaces earlier
 		' contents.
 		cmdline = """" & s7zPath & """ x """ & fsCurrent.FullName & """ -o" & mvarSubdir & " -r -y -aoa"
 		Launch(cmdline)
 
-		FileSystem.ChDrive(OldDirectory)
+		ChDrive(OldDirectory)
 		FileSystem.ChDir(OldDirectory)
 
 		Return True
@@ -175,7 +175,7 @@ err_SavePLF:
 	End Property
 	Public ReadOnly Property ProfileName() As String
 		Get
-			ProfileName = mvarArchivePath & "\" & "CONTENTS.INI"
+			ProfileName = System.IO.Path.Combine(mvarArchivePath, "CONTENTS.INI")
 		End Get
 	End Property
 	Private Sub Class_Initialize_Renamed()
@@ -186,11 +186,11 @@ err_SavePLF:
 		If System.IO.Directory.Exists(mvarArchivePath) = False Then
 			MkDir(mvarArchivePath)
 		End If
-		' Avoids a doubled backslash when the temp path already ends in one.
-		If mvarArchivePath.Chars(mvarArchivePath.Length - 1) = "\" Then
+		' Avoids a doubled separator when the temp path already ends in one.
+		If mvarArchivePath.Chars(mvarArchivePath.Length - 1) = System.IO.Path.DirectorySeparatorChar Then
 			mvarArchivePath = mvarArchivePath & mvarSubdir
 		Else
-			mvarArchivePath = mvarArchivePath & "\" & mvarSubdir
+			mvarArchivePath = mvarArchivePath & System.IO.Path.DirectorySeparatorChar & mvarSubdir
 		End If
 		If System.IO.Directory.Exists(mvarArchivePath) = False Then
 			MkDir(mvarArchivePath)

@@ -510,6 +510,14 @@ ERR_LABEL:
     End Sub
 
 
+    ''' <summary>
+    ''' FileSystem.ChDrive for a path that starts with a drive letter; a path without one (as on
+    ''' this host) names no drive to change to, and nothing is done.
+    ''' </summary>
+    Public Sub ChDrive(ByVal Drive As String)
+        If Mid(Drive, 2, 1) = ":" Then FileSystem.ChDrive(Drive)
+    End Sub
+
     Public Sub CompressFile(ByRef FileName As String, ByRef Dest As String)
         On Error GoTo ERR_LABEL
 
