@@ -26,29 +26,12 @@ namespace InstallTool.Tests
             return path;
         }
 
-        /// <summary>Runs the section with rollback recorded, then returns the rollback folder.</summary>
-        string RunWithRollback(string body)
-        {
-            InstallToolConfig config = runner.Config("<executionScript>\n<section name='install'>\n" + body + "\n</section>\n</executionScript>");
-            config.RollbackDirectory = runner.PathOf("rollback");
-            runner.Run(config);
-            return config.RollbackDirectory;
-        }
-
-        void Rollback(string rollbackDirectory)
-        {
-            string current = Environment.CurrentDirectory;
-            Environment.CurrentDirectory = runner.Folder;
-            try { new Installer().Rollback(rollbackDirectory); }
-            finally { Environment.CurrentDirectory = current; }
-        }
-
         [Fact]
         public void DirectoriesAreCreatedCopiedRenamedAndRolledBack()
         {
             Write("src/a.txt", "a");
             Write("src/sub/b.txt", "b");
-            string rollback = RunWithRollback(@"<directory action='create' dirname='made/deep'/>
+            string rollback = runner.RunWithRollback(@"<directory action='create' dirname='made/deep'/>
 <directory action='copy' dirname='src' destination='copy'/>
 <directory action='rename' dirname='copy' newname='copy2'/>
 <directory action='gettemp' varout='tmp'/>");
@@ -56,7 +39,7 @@ namespace InstallTool.Tests
             Assert.Equal("b", File.ReadAllText(runner.PathOf("copy2/sub/b.txt")));
             Assert.StartsWith(Path.GetTempPath(), runner.Var("tmp"));
 
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.False(Directory.Exists(runner.PathOf("made/deep")));
             Assert.False(Directory.Exists(runner.PathOf("copy2")));
             Assert.False(Directory.Exists(runner.PathOf("copy")));
@@ -68,7 +51,7 @@ namespace InstallTool.Tests
         {
             Write("src/a.txt", "hello");
             Write("src/c.log", "log");
-            string rollback = RunWithRollback(@"<file action='copy' source='src' filename='*.txt' destination='out'/>
+            string rollback = runner.RunWithRollback(@"<file action='copy' source='src' filename='*.txt' destination='out'/>
 <file action='rename' source='out' filename='a.txt' destination='out' newname='renamed.txt'/>
 <file action='getinfo' source='out' filename='renamed.txt' prop='size' varout='size'/>
 <file action='getinfo' source='out' filename='a.txt' prop='exists' varout='exists'/>");
@@ -76,7 +59,7 @@ namespace InstallTool.Tests
             Assert.Equal("0", runner.Var("exists"));
             Assert.False(File.Exists(runner.PathOf("out/c.log")));
 
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.False(File.Exists(runner.PathOf("out/renamed.txt")));
             Assert.False(Directory.Exists(runner.PathOf("out")));
 
@@ -113,7 +96,7 @@ namespace InstallTool.Tests
             using (ZipFile zip = ZipFile.Read(archive))
                 Assert.NotNull(zip["added/extra.txt"]);
 
-            Rollback(config.RollbackDirectory);
+            runner.Rollback(config.RollbackDirectory);
             Assert.False(File.Exists(runner.PathOf("out/x86/f.dll")));
             Assert.False(File.Exists(runner.PathOf("cfg/sub/app.config")));
         }
@@ -127,9 +110,9 @@ namespace InstallTool.Tests
             Assert.Equal("server=NEW;NEW", File.ReadAllText(runner.PathOf("web/sub/b.config")));
 
             Write("web/tpl.txt", "x=OLD");
-            string rollback = RunWithRollback("<textedit action='replace' dirname='web' filename='tpl.txt' oldtext='OLD' newtext='%who%' newfile='out.txt'/>");
+            string rollback = runner.RunWithRollback("<textedit action='replace' dirname='web' filename='tpl.txt' oldtext='OLD' newtext='%who%' newfile='out.txt'/>");
             Assert.Equal("x=%who%", File.ReadAllText(runner.PathOf("web/out.txt")));
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.False(File.Exists(runner.PathOf("web/out.txt")));
         }
 
@@ -139,7 +122,7 @@ namespace InstallTool.Tests
             string original = "<configuration><appSettings><add key='a' value='1'/><add key='b' value='2'/></appSettings><old/></configuration>";
             string file = Write("web.config", original);
             Write("params.xml", "<add key='c' value='3'/>");
-            string rollback = RunWithRollback(@"<xmledit action='add' filename='web.config' xpath='/configuration/appSettings' insert='into' parametersfile='params.xml'/>
+            string rollback = runner.RunWithRollback(@"<xmledit action='add' filename='web.config' xpath='/configuration/appSettings' insert='into' parametersfile='params.xml'/>
 <xmledit action='add' filename='web.config' xpath='/configuration/appSettings/add[1]' insert='before'>
 <parameters>
 <add key='first' value='0'/>
@@ -154,7 +137,7 @@ namespace InstallTool.Tests
             Assert.Null(edited.Descendants("add").Single(a => (string)a.Attribute("key") == "a").Attribute("value"));
             Assert.Null(edited.Element("old"));
 
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.True(XNode.DeepEquals(XElement.Parse(original), XElement.Load(file)));
         }
 
@@ -163,7 +146,7 @@ namespace InstallTool.Tests
         {
             Write("site/index.html", "index");
             Write("site/css/a.css", "css");
-            string rollback = RunWithRollback(@"<zip action='zip' dirname='site' zipfile='site.zip' zippassword='pw'/>
+            string rollback = runner.RunWithRollback(@"<zip action='zip' dirname='site' zipfile='site.zip' zippassword='pw'/>
 <zip action='unzip' zipfile='site.zip' dirname='restored' zippassword='pw'/>
 <customrollback><event type='info' message='first'/><event type='info' message='second %who%'/></customrollback>");
             Assert.Equal("css", File.ReadAllText(runner.PathOf("restored/site/css/a.css")));
@@ -171,7 +154,7 @@ namespace InstallTool.Tests
             string script = File.ReadAllText(Path.Combine(rollback, "rollback.xml"));
             Assert.Contains("message=\"first\"", script);
             Assert.Contains("message=\"second %who%\"", script);
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.False(File.Exists(runner.PathOf("site.zip")));
             Assert.False(Directory.Exists(runner.PathOf("restored")));
         }

@@ -23,19 +23,6 @@ namespace InstallTool.Tests
 
         public void Dispose() { runner.Dispose(); }
 
-        string RunWithRollback(string body)
-        {
-            InstallToolConfig config = runner.Config("<executionScript>\n<section name='install'>\n" + body + "\n</section>\n</executionScript>");
-            config.RollbackDirectory = runner.PathOf("rollback");
-            runner.Run(config);
-            return config.RollbackDirectory;
-        }
-
-        void Rollback(string rollbackDirectory)
-        {
-            new Installer().Rollback(rollbackDirectory);
-        }
-
         static object Value(string key, string name)
         {
             return Registry.GetValue(@"HKEY_LOCAL_MACHINE\" + key, name, null);
@@ -45,7 +32,7 @@ namespace InstallTool.Tests
         public void RegistryKeysAndValuesAreWrittenReadAndRolledBack()
         {
             Registry.SetValue(@"HKEY_LOCAL_MACHINE\Software\ItApp", "Mode", "old");
-            string rollback = RunWithRollback(@"<registry action='add' key='Software\ItApp\Sub'/>
+            string rollback = runner.RunWithRollback(@"<registry action='add' key='Software\ItApp\Sub'/>
 <registry action='update' key='Software\ItApp' valuename='Mode' valuedata='new'/>
 <registry action='add' key='Software\ItApp' valuename='Count' valuedata='7' valuekind='dword'/>
 <registry action='add' key='Software\ItApp' valuename='Big' valuedata='8589934592' valuekind='qword'/>
@@ -60,7 +47,7 @@ namespace InstallTool.Tests
             Assert.Equal(new byte[] { 0x0a, 0xff }, Value(@"Software\ItApp", "Blob"));
             Assert.Equal("1", Value(@"software\wow6432node\itapp\new\deep", "X"));
 
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.Equal("old", Value(@"Software\ItApp", "Mode"));
             Assert.Null(Value(@"Software\ItApp", "Count"));
             Assert.Null(Registry.LocalMachine.OpenSubKey(@"Software\ItApp\Sub"));
@@ -68,9 +55,9 @@ namespace InstallTool.Tests
             // folder that holds the key is checked.
             Assert.False(Directory.Exists(Path.Combine(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"), "LocalMachine", "software", "wow6432node", "itapp")));
 
-            rollback = RunWithRollback(@"<registry action='delete' key='Software\ItApp' valuename='Mode'/>");
+            rollback = runner.RunWithRollback(@"<registry action='delete' key='Software\ItApp' valuename='Mode'/>");
             Assert.Null(Value(@"Software\ItApp", "Mode"));
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.Equal("old", Value(@"Software\ItApp", "Mode"));
 
             runner.Run("<section name='install'>\n<registry action='delete' key='Software\\ItApp'/>\n</section>");
@@ -83,25 +70,25 @@ namespace InstallTool.Tests
         [Fact]
         public void EventSourcesAndLogsAreCreatedDeletedAndRolledBack()
         {
-            string rollback = RunWithRollback("<eventlog action='createsource' source='ItSource' logname='ItLog'/>");
+            string rollback = runner.RunWithRollback("<eventlog action='createsource' source='ItSource' logname='ItLog'/>");
             Assert.True(EventLog.SourceExists("ItSource"));
             // Windows keeps a log's sources under this key; deletelog reads them from there.
             Registry.LocalMachine.CreateSubKey(@"SYSTEM\CurrentControlSet\services\eventlog\ItLog\ItSource").Close();
             Assert.Equal("ItLog", EventLog.LogNameFromSourceName("ItSource", "."));
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.False(EventLog.SourceExists("ItSource"));
             Assert.False(EventLog.Exists("ItLog"));
 
             EventLog.CreateEventSource("ItOld", "ItOldLog");
-            rollback = RunWithRollback("<eventlog action='deletesource' source='ItOld'/>");
+            rollback = runner.RunWithRollback("<eventlog action='deletesource' source='ItOld'/>");
             Assert.False(EventLog.SourceExists("ItOld"));
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.True(EventLog.SourceExists("ItOld"));
 
             Registry.LocalMachine.CreateSubKey(@"SYSTEM\CurrentControlSet\services\eventlog\ItOldLog\ItOld").Close();
-            rollback = RunWithRollback("<eventlog action='deletelog' logname='ItOldLog'/>");
+            rollback = runner.RunWithRollback("<eventlog action='deletelog' logname='ItOldLog'/>");
             Assert.False(EventLog.Exists("ItOldLog"));
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.Equal("ItOldLog", EventLog.LogNameFromSourceName("ItOld", "."));
             EventLog.Delete("ItOldLog");
         }
@@ -119,7 +106,7 @@ namespace InstallTool.Tests
         {
             File.WriteAllText(runner.PathOf("job.sh"), "echo \"$1\" > out.txt\nexit 3\n");
             File.Copy("/bin/sleep", runner.PathOf("itsleeper"));
-            string rollback = RunWithRollback(@"<process action='start' engine='/bin/sh' command='job.sh' arguments='hello' varout='job'/>
+            string rollback = runner.RunWithRollback(@"<process action='start' engine='/bin/sh' command='job.sh' arguments='hello' varout='job'/>
 <process action='start' command='itsleeper' arguments='30' asynch='true' varout='bg'/>
 <process action='start' command='itsleeper' arguments='30' asynch='true' varout='named'/>");
             Assert.Equal("hello", File.ReadAllText(runner.PathOf("out.txt")).Trim());
@@ -130,7 +117,7 @@ namespace InstallTool.Tests
             Assert.DoesNotContain("pid=\"" + runner.Var("job.pid") + "\"", script);
             Assert.Contains("pid=\"" + bg + "\"", script);
 
-            Rollback(rollback);
+            runner.Rollback(rollback);
             Assert.False(Running(bg));
 
             runner.Run("<section name='install'>\n<process action='stop' command='itsleeper'/>\n</section>");

@@ -51,6 +51,24 @@ namespace InstallTool.Tests
             return this;
         }
 
+        /// <summary>Runs the section with rollback recorded, then returns the rollback folder.</summary>
+        public string RunWithRollback(string body)
+        {
+            InstallToolConfig config = Config("<executionScript>\n<section name='install'>\n" + body + "\n</section>\n</executionScript>");
+            config.RollbackDirectory = PathOf("rollback");
+            Run(config);
+            return config.RollbackDirectory;
+        }
+
+        /// <summary>Runs the recorded rollback as a caller does, from the test folder.</summary>
+        public void Rollback(string rollbackDirectory)
+        {
+            string current = Environment.CurrentDirectory;
+            Environment.CurrentDirectory = Folder;
+            try { new Installer().Rollback(rollbackDirectory); }
+            finally { Environment.CurrentDirectory = current; }
+        }
+
         public string Var(string name)
         {
             return Installer.GetVariableValue(name);

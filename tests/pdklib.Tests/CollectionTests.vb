@@ -1,15 +1,5 @@
 Public Class CollectionTests
-    Implements IDisposable
-
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "pdkc-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(folder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(folder, True)
-    End Sub
+    Inherits FolderTest
 
     <Fact>
     Public Sub CollectionsKeyTheirItems()

@@ -2,17 +2,7 @@
 ''' pdklib's jobs that run without the PLUS database.
 ''' </summary>
 Public Class HelperTests
-    Implements IDisposable
-
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "pdk-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(folder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(folder, True)
-    End Sub
+    Inherits FolderTest
 
     Private Function WriteFile(name As String, text As String) As String
         Dim file As String = Path.Combine(folder, name)

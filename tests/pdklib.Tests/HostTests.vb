@@ -6,21 +6,18 @@ Imports Microsoft.Win32
 ''' bin/pdk-host (the update server's Path in the test registry).
 ''' </summary>
 Public Class HostTests
-    Implements IDisposable
-
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "pdkh-" & Guid.NewGuid().ToString("N"))
+    Inherits FolderTest
     Private Const ServerKey As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Draroro\Update Server"
     Private ReadOnly host As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(HostTests).Assembly.Location), "..", "pdk-host"))
 
     Public Sub New()
-        Directory.CreateDirectory(folder)
         Registry.SetValue(ServerKey, "Path", host)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         gPVKFile = ""
         gSPCFile = ""
-        Directory.Delete(folder, True)
+        MyBase.Dispose()
     End Sub
 
     Private Shared Sub Run(program As String, arguments As String)
