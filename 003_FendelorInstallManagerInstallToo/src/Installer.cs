@@ -147,6 +147,12 @@ namespace Fendelor.InstallManager.InstallTool
 
             if (config.ScriptElement == null)
             {
+                // Made absolute, as the script path is, before the current directory moves.
+                if (config.ArchivePath != null)
+                {
+                    config.ArchivePath = Path.GetFullPath(config.ArchivePath);
+                }
+
                 if (!string.IsNullOrEmpty(config.InitialScriptPath))
                 {
                     InstallUtility.ValidateFile(config.InitialScriptPath);

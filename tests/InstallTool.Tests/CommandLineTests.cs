@@ -37,12 +37,15 @@ namespace InstallTool.Tests
             using (ZipFile zip = new ZipFile())
             {
                 zip.Password = "secret";
-                zip.AddEntry("Scripts/MainScript.xml", Script);
-                zip.Save(runner.PathOf("package.zip"));
+                zip.AddEntry("Scripts/MainScript.xml", Script.Replace("<event", "<file action='extract' filename='payload/*.txt' destination='" + runner.Folder + "'/>\n  <event"));
+                zip.AddEntry("payload/a.txt", "payload");
+                Directory.CreateDirectory(runner.PathOf("sub"));
+                zip.Save(runner.PathOf("sub/package.zip"));
             }
             string output;
-            Assert.Equal(0, runner.Tool("-section=install -a package.zip -p secret -v who=archive", out output));
+            Assert.Equal(0, runner.Tool("-section=install -a sub/package.zip -p secret -v who=archive", out output));
             Assert.Contains("Msg:hello archive", output);
+            Assert.Equal("payload", File.ReadAllText(runner.PathOf("a.txt")));
         }
 
         [Fact]

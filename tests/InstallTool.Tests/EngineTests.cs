@@ -89,12 +89,14 @@ namespace InstallTool.Tests
         [Fact]
         public void IncludeSettingsAndParametersWork()
         {
-            File.WriteAllText(runner.PathOf("part.xml"), "<executionScript><var name='included' type='static' varvalue='%base%'/></executionScript>");
+            File.WriteAllText(runner.PathOf("part.xml"), "<executionScript><var name='included' type='static' varvalue='%base%'/>\n<group name='common'>\n<event type='info' message='part %item%'/>\n</group></executionScript>");
             File.WriteAllText(runner.PathOf("app.config"), "<configuration><appSettings><add key='mode' value='old'/></appSettings></configuration>");
             runner.Run(@"<executionScript>
 <section name='install'>
   <var name='base' type='static' varvalue='b'/>
-  <include filename='part.xml'/>
+  <foreach values='a,b' varout='item'>
+    <include filename='part.xml'/>
+  </foreach>
   <settings action='set' type='app' source='app.config' name='mode' value='new'/>
   <settings action='get' type='app' source='app.config' name='mode' varout='mode'/>
   <event type='error' message='told'/>
@@ -103,6 +105,8 @@ namespace InstallTool.Tests
             Assert.Equal("b", runner.Var("included"));
             Assert.Equal("new", runner.Var("mode"));
             Assert.Contains("Error: told", runner.Events);
+            Assert.Contains("Info: part a", runner.Events);
+            Assert.Contains("Info: part b", runner.Events);
         }
 
         [Fact]

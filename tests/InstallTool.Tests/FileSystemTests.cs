@@ -157,6 +157,9 @@ namespace InstallTool.Tests
             runner.Rollback(rollback);
             Assert.False(File.Exists(runner.PathOf("site.zip")));
             Assert.False(Directory.Exists(runner.PathOf("restored")));
+
+            runner.Run("<executionScript>\n<section name='install'>\n<customrollback><file action='delete' filename='x.txt'/></customrollback>\n<event type='info' message='after'/>\n</section>\n</executionScript>");
+            Assert.Contains("Info: after", runner.Events);
         }
 
         [Fact]

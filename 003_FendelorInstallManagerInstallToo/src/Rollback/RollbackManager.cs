@@ -96,8 +96,8 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
             foreach (var node in nodes)
             {
                 // Since C# 5 each foreach iteration captures its own node, so each command writes
-                // its own element.
-                result.Commands.Add(() => node.WriteTo(RollbackWriter));
+                // its own element. Without a rollback folder nothing is recorded.
+                if (CanWrite) result.Commands.Add(() => node.WriteTo(RollbackWriter));
             }
 
             return result;

@@ -1,3 +1,5 @@
+using System.Collections.Generic;
+using System.Linq;
 using System.Xml.Linq;
 using Fendelor.InstallManager.InstallTool.Utility;
 
@@ -22,15 +24,28 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
         {
             InstallUtility.ValidateFile(Filename, LineNumber);
 
-            foreach (XElement element in XElement.Load(Filename).Elements())
+            // The file is read again on each run, so the groups it registers are dropped after the
+            // run; otherwise the next run would register them twice.
+            List<string> groupNames = Context.GroupDictionary.Keys.ToList();
+            try
             {
-                foreach (IScriptCommand command in ScriptCommandFactory.CreateChildScriptElements(element.ToString(SaveOptions.DisableFormatting), Context))
+                foreach (XElement element in XElement.Load(Filename).Elements())
                 {
-                    if (Context.QuitFast)
+                    foreach (IScriptCommand command in ScriptCommandFactory.CreateChildScriptElements(element.ToString(SaveOptions.DisableFormatting), Context))
                     {
-                        return;
+                        if (Context.QuitFast)
+                        {
+                            return;
+                        }
+                        StartCommand(command);
                     }
-                    StartCommand(command);
+                }
+            }
+            finally
+            {
+                foreach (string name in Context.GroupDictionary.Keys.Except(groupNames).ToList())
+                {
+                    Context.GroupDictionary.Remove(name);
                 }
             }
 
