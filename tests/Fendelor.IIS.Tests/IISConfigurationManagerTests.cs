@@ -135,7 +135,11 @@ namespace Fendelor.IIS.Tests
         public void CreatesAndDeletesAWebSiteOnIis6()
         {
             SetIisVersion("Version 6.0");
-            new IISConfigurationManager().CreateWebSite(Xml(6));
+            string site = Path.Combine(folder, "site");
+            File.WriteAllText(Path.Combine(site, "a.dll"), "");
+            string xml = Xml(6).Replace("<WebSites>", "<WebIsapiExtensions><WebIsapiExtension Version='6' Path='" + Path.Combine(site, "a.dll")
+                + "' Allowed='true' /><WebIsapiExtension Version='6' Path='" + Path.Combine(site, "Web.config") + "' /></WebIsapiExtensions><WebSites>");
+            new IISConfigurationManager().CreateWebSite(xml);
 
             MSAdminBaseClass metabase = new MSAdminBaseClass();
             Assert.Equal("Shop", metabase.GetMetabaseData(1015, "/W3SVC/2"));
@@ -151,9 +155,15 @@ namespace Fendelor.IIS.Tests
             Assert.Equal("svc", metabase.GetMetabaseData(7001, "/W3SVC/AppPools/ShopPool"));
             Assert.Equal(1u, metabase.GetMetabaseData(1012, "/W3SVC/2"));
 
-            new IISConfigurationManager().DeleteWebSite(Xml(6));
+            Assert.Equal(2, ((string[])metabase.GetMetabaseData(2168, "/W3SVC")).Length);
+
+            new IISConfigurationManager().DeleteWebSite(xml);
             Assert.Null(metabase.GetMetabaseData(1015, "/W3SVC/2"));
             Assert.Null(metabase.GetMetabaseData(7001, "/W3SVC/AppPools/ShopPool"));
+            Assert.Equal(new[] { "" }, metabase.GetMetabaseData(2168, "/W3SVC"));
+            new IISConfigurationManager().CreateWebSite(xml);
+            new IISConfigurationManager().DeleteWebSite(xml);
+            Assert.Null(metabase.GetMetabaseData(1015, "/W3SVC/2"));
         }
 
         [Fact]

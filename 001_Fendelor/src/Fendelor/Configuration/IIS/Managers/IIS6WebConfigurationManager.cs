@@ -273,7 +273,8 @@ namespace Fendelor.Configuration.IIS.Managers
 			List<string> list = getList(MD_WEB_SVC_EXT_RESTRICTION_LIST, "/W3SVC");
 			if (list.RemoveAll(entry => isIsapiEntry(entry, isapiExtension)) > 0)
 			{
-				_metabase.SetMetabaseData(MD_WEB_SVC_EXT_RESTRICTION_LIST, "/W3SVC", list.ToArray());
+				// An empty list is written as one empty string ("\0\0"), the shortest list that reads back.
+				_metabase.SetMetabaseData(MD_WEB_SVC_EXT_RESTRICTION_LIST, "/W3SVC", list.Count > 0 ? list.ToArray() : new string[] { string.Empty });
 			}
 		}
 
