@@ -102,10 +102,10 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 						SQLStr = "spPDK_UpdateUPPkgModules @PackageID='" & SqlText(ParentPkg.GUID) & "', @ModuleID='" & SqlText(mvarGUID) & "', @mode='delete', @DELmode='ModuleID'"
 						SQLCommand(session, SQLStr)
 
-						DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID)
+						DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID)
 
-						If FolderIsEmpty(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID) = True Then
-							DeleteFolder(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID)
+						If FolderIsEmpty(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID) = True Then
+							DeleteFolder(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID)
 						End If
 
 						SaveSuccess = True
@@ -129,7 +129,7 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 
 						WriteDebugLog(False, "GetFileCRC: " & mvarChecksum.ToString, "Common")
 
-						mvarTargetFile = GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & ParentPkg.GUID
+						mvarTargetFile = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID
 
 						If File.Exists(mvarTargetFile) = True Then
 							WriteDebugLog(False, "FileItem::Save() - Removing old file: " & mvarTargetFile, "Common")
@@ -143,13 +143,13 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 							CreateFolder(mvarDestPath)
 						End If
 
-						mvarZourceFile = GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID
+						mvarZourceFile = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID
 						If FolderExists(mvarZourceFile) = False Then
 							WriteDebugLog(False, "FileItem::Save() - Creating package folder: " & mvarZourceFile, "Common")
 							CreateFolder(mvarZourceFile)
 						End If
 
-						mvarSourceFile = GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID
+						mvarSourceFile = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID
 
 						If mvarCompressionType = CompressionTypeZip Then
 							CompressFile(mvarSourcePath, mvarSourceFile)
@@ -157,7 +157,7 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 							CopyFile(mvarSourcePath, mvarSourceFile)
 						End If
 
-						mvarDestZath = GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID
+						mvarDestZath = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID
 
 						If FileExists(mvarDestZath) = False Then
 							Err.Raise(12, APP_TITLE, "Unable to add the file to the storage directory.")
@@ -204,14 +204,14 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 						If LocTypeID <> mvarCompressionType Then
 							If LocTypeID = 0 And mvarCompressionType = CompressionTypeZip Then
 								'COMPRESS
-								RenameFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID, mvarGUID & ".old")
-								CompressFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID & ".old", GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID)
-								DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID & ".old")
+								RenameFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID, mvarGUID & ".old")
+								CompressFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID & ".old", GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID)
+								DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID & ".old")
 							ElseIf LocTypeID = CompressionTypeZip And mvarCompressionType = CompressionTypeNone Then
 								'DECOMPRESS
-								RenameFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID, mvarGUID & ".old")
-								DecompressFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID & ".old", GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID)
-								DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID & ".old")
+								RenameFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID, mvarGUID & ".old")
+								DecompressFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID & ".old", GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID)
+								DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID & ".old")
 							End If
 						End If
 					Else 'COPYing file item
@@ -234,18 +234,18 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 
 						CreateFolder(GetStorageDir(session) & ParentPkg.AccountGUID)
 
-						CreateFolder(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID)
+						CreateFolder(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID)
 
 						'deal with different zip types
 						If LocTypeID = 0 And mvarCompressionType = CompressionTypeZip Then
 							'COMPRESS
-							CompressFile(GetStorageDir(session) & OldAcctID & "\" & ParentPkg.CopyGUID & "\" & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & NewGUID)
+							CompressFile(GetStorageDir(session) & OldAcctID & System.IO.Path.DirectorySeparatorChar & ParentPkg.CopyGUID & System.IO.Path.DirectorySeparatorChar & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & NewGUID)
 						ElseIf LocTypeID = CompressionTypeZip And mvarCompressionType = CompressionTypeNone Then
 							'DECOMPRESS
-							DecompressFile(GetStorageDir(session) & OldAcctID & "\" & ParentPkg.CopyGUID & "\" & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & NewGUID)
+							DecompressFile(GetStorageDir(session) & OldAcctID & System.IO.Path.DirectorySeparatorChar & ParentPkg.CopyGUID & System.IO.Path.DirectorySeparatorChar & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & NewGUID)
 						Else
 							'COPY
-							CopyFile(GetStorageDir(session) & OldAcctID & "\" & ParentPkg.CopyGUID & "\" & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & NewGUID)
+							CopyFile(GetStorageDir(session) & OldAcctID & System.IO.Path.DirectorySeparatorChar & ParentPkg.CopyGUID & System.IO.Path.DirectorySeparatorChar & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & NewGUID)
 						End If
 
 						mvarGUID = NewGUID
@@ -268,7 +268,7 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 
 					If Err.Source <> "" Then GoTo ErrHand
 
-					If FileExists(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID) = False Then
+					If FileExists(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID) = False Then
 						Err.Raise(12, APP_TITLE, "Unable to add the file to the storage directory.")
 					End If
 
@@ -303,18 +303,18 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 
 						CreateFolder(GetStorageDir(session) & ParentPkg.AccountGUID)
 
-						CreateFolder(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID)
+						CreateFolder(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID)
 
 						'deal with different zip types
 						If LocTypeID = 0 And mvarCompressionType = CompressionTypeZip Then
 							'COMPRESS
-							CompressFile(GetStorageDir(session) & OldAcctID & "\" & ParentPkg.CopyGUID & "\" & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & NewGUID)
+							CompressFile(GetStorageDir(session) & OldAcctID & System.IO.Path.DirectorySeparatorChar & ParentPkg.CopyGUID & System.IO.Path.DirectorySeparatorChar & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & NewGUID)
 						ElseIf LocTypeID = CompressionTypeZip And mvarCompressionType = CompressionTypeNone Then
 							'DECOMPRESS
-							DecompressFile(GetStorageDir(session) & OldAcctID & "\" & ParentPkg.CopyGUID & "\" & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & NewGUID)
+							DecompressFile(GetStorageDir(session) & OldAcctID & System.IO.Path.DirectorySeparatorChar & ParentPkg.CopyGUID & System.IO.Path.DirectorySeparatorChar & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & NewGUID)
 						Else
 							'COPY
-							CopyFile(GetStorageDir(session) & OldAcctID & "\" & ParentPkg.CopyGUID & "\" & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & NewGUID)
+							CopyFile(GetStorageDir(session) & OldAcctID & System.IO.Path.DirectorySeparatorChar & ParentPkg.CopyGUID & System.IO.Path.DirectorySeparatorChar & mvarGUID, GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & NewGUID)
 						End If
 
 						mvarGUID = NewGUID
@@ -336,7 +336,7 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 
 						If Err.Source <> "" Then GoTo ErrHand
 
-						If FileExists(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID) = False Then
+						If FileExists(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID) = False Then
 							Err.Raise(12, APP_TITLE, "Unable to add the file to the storage directory.")
 						End If
 
@@ -355,13 +355,13 @@ Finish:
 		Save = SaveSuccess
 		' Make sure that any undone added files get pulled from the storage dir.
 		If Save = False And mvarFlag = 1 And Not importMode And Not mvarDirectory And ParentPkg Is Nothing = False And (mvarGUID = Nothing) = False Then
-			DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID)
+			DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID)
 		End If
 
 		' Delete the folder if empty.
 		If Save = False And importMode = False And ParentPkg Is Nothing = False Then
-			If FolderIsEmpty(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID) = True Then
-				DeleteFolder(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID)
+			If FolderIsEmpty(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID) = True Then
+				DeleteFolder(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID)
 			End If
 		End If
 
@@ -378,13 +378,13 @@ ErrHand:
 		Save = False
 		' Make sure that any undone added files get pulled from the storage dir.
 		If Save = False And mvarFlag = 1 And Not importMode And Not mvarDirectory And ParentPkg Is Nothing = False And (mvarGUID = Nothing) = False Then
-			DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID & "\" & mvarGUID)
+			DeleteFile(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID)
 		End If
 
 		' Delete the folder if empty.
 		If Save = False And importMode = False And ParentPkg Is Nothing = False Then
-			If FolderIsEmpty(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID) = True Then
-				DeleteFolder(GetStorageDir(session) & ParentPkg.AccountGUID & "\" & ParentPkg.GUID)
+			If FolderIsEmpty(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID) = True Then
+				DeleteFolder(GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID)
 			End If
 		End If
 
@@ -474,7 +474,7 @@ ErrHand:
 				WriteDebugLog(False, errmsg, "Export")
 				Return False
 			End If
-			FilItmPath = FilPath & "\" & TrimGuid(Me.mvarGUID)
+			FilItmPath = FilPath & System.IO.Path.DirectorySeparatorChar & TrimGuid(Me.mvarGUID)
 			SW = New System.IO.StreamWriter(FilItmPath, False)
 			Try
 				SW.WriteLine(Me.mvarGUID)

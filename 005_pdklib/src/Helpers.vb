@@ -954,30 +954,30 @@ errHandler:
 
                 'Move files from TEMP to main
                 If IsPLHost Then
-                    If FolderExists(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\TEMP\" & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status) Then
-                        If FolderExists(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\" & TrimGuid(tmpPkg.GUID)) Then
+                    If FolderExists(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status) Then
+                        If FolderExists(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID)) Then
                             ' Check if temp already has a backup folder for the package
-                            RenameFolder(session, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\" & TrimGuid(tmpPkg.GUID), TrimGuid(tmpPkg.GUID) & ".bak")
-                            colRollback.Add(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\" & TrimGuid(tmpPkg.GUID) & ".bak")
+                            RenameFolder(session, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID), TrimGuid(tmpPkg.GUID) & ".bak")
+                            colRollback.Add(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID) & ".bak")
                         End If
-                        MoveFolder(session, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\TEMP\" & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\")
-                        RenameFolder(session, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\" & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status, TrimGuid(tmpPkg.GUID))
-                        colCommit.Add(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\|" & TrimGuid(tmpPkg.GUID) & "|" & Bull.Status)
+                        MoveFolder(session, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar)
+                        RenameFolder(session, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status, TrimGuid(tmpPkg.GUID))
+                        colCommit.Add(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "|" & TrimGuid(tmpPkg.GUID) & "|" & Bull.Status)
                     Else
                         WriteDebugLog(False, "<font color=red><b>Unable to locate the package files in the storage directory</b></font>")
                         Err.Raise(102)
                     End If
                 Else
                     'Rename files in TEMP so they won't be used when there is file movement really fast (.Net optimization)
-                    If FolderExists(GetStorageDir(session) & tmpPkg.AccountGUID & "\TEMP\" & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status) Then
-                        If FolderExists(GetStorageDir(session) & tmpPkg.AccountGUID & "\" & TrimGuid(tmpPkg.GUID)) Then
+                    If FolderExists(GetStorageDir(session) & tmpPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status) Then
+                        If FolderExists(GetStorageDir(session) & tmpPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID)) Then
                             ' Check if temp already has a backup folder for the package
-                            RenameFolder(session, GetStorageDir(session) & tmpPkg.AccountGUID & "\" & TrimGuid(tmpPkg.GUID), TrimGuid(tmpPkg.GUID) & ".bak")
-                            colRollback.Add(GetStorageDir(session) & tmpPkg.AccountGUID & "\" & TrimGuid(tmpPkg.GUID) & ".bak")
+                            RenameFolder(session, GetStorageDir(session) & tmpPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID), TrimGuid(tmpPkg.GUID) & ".bak")
+                            colRollback.Add(GetStorageDir(session) & tmpPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID) & ".bak")
                         End If
-                        MoveFolder(session, GetStorageDir(session) & tmpPkg.AccountGUID & "\TEMP\" & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status, GetStorageDir(session) & tmpPkg.AccountGUID & "\")
-                        RenameFolder(session, GetStorageDir(session) & tmpPkg.AccountGUID & "\" & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status, TrimGuid(tmpPkg.GUID))
-                        colCommit.Add(GetStorageDir(session) & tmpPkg.AccountGUID & "\|" & TrimGuid(tmpPkg.GUID) & "|" & Bull.Status)
+                        MoveFolder(session, GetStorageDir(session) & tmpPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status, GetStorageDir(session) & tmpPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar)
+                        RenameFolder(session, GetStorageDir(session) & tmpPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPkg.GUID) & "%" & Bull.Status, TrimGuid(tmpPkg.GUID))
+                        colCommit.Add(GetStorageDir(session) & tmpPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & "|" & TrimGuid(tmpPkg.GUID) & "|" & Bull.Status)
                     Else
                         WriteDebugLog(False, "<font color=red><b>Unable to locate the package files in the storage directory</b></font>")
                         Err.Raise(102)
@@ -1005,7 +1005,7 @@ errHandler:
             For Each itm In colCommit
                 Dim arrTmp() As String = Split(CStr(itm), "|")
                 RenameFolder(session, arrTmp(0) & arrTmp(1), arrTmp(1) & "%" & arrTmp(2))
-                MoveFolder(session, arrTmp(0) & arrTmp(1) & "%" & arrTmp(2), arrTmp(0) & "TEMP\")
+                MoveFolder(session, arrTmp(0) & arrTmp(1) & "%" & arrTmp(2), arrTmp(0) & "TEMP" & System.IO.Path.DirectorySeparatorChar)
             Next
 
             For Each itm In colRollback

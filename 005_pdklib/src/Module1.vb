@@ -1023,7 +1023,8 @@ L0:
     ''' </summary>
     Public Function ExtractParameter(ByVal param As String, ByVal commandString As String) As String
         Dim result As String = ""
-        Dim paramPos As Integer = commandString.ToUpper().IndexOf(param.ToUpper())
+        ' The flag is matched with the separator after it, so "-p" does not match "-plf".
+        Dim paramPos As Integer = commandString.ToUpper().IndexOf(param.ToUpper() & " ")
 
         If paramPos <> -1 Then
             Dim nextParamPos As Integer
@@ -1159,7 +1160,7 @@ L0:
 
         userPath = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData
 
-        index = userPath.IndexOf("Content Wizard\")
+        index = userPath.IndexOf("Content Wizard" & System.IO.Path.DirectorySeparatorChar)
         If (index > -1) Then
             ' 14 is the length of "Content Wizard", so anything after that folder is dropped.
             ' "...\Content Wizard\1.0\" becomes "...\Content Wizard".
@@ -1179,7 +1180,7 @@ L0:
             Return String.Empty
         End Try
 
-        userPrefPath = userPrefPath & "\"
+        userPrefPath = userPrefPath & System.IO.Path.DirectorySeparatorChar
 
         Return userPrefPath
     End Function

@@ -503,6 +503,7 @@ Public Class Package
         End If
         ' Changed is cleared so a later save without edits keeps the same version.
         mvarChanged = False
+        SavePackage = bSaved
 
         Exit Function
 ' A message is reported only when Err has a Source. The error is then cleared, so callers must
@@ -709,7 +710,7 @@ LocalError:
                 Dim deletedList As String = Trim(RSRead(oRS, "deletedList", 1S))
                 If deletedList = mvarGUID Then
                     Remove = True
-                    Dim path As String = GetStorageDir(session) & mvarAccountGUID & "\" & mvarGUID
+                    Dim path As String = GetStorageDir(session) & mvarAccountGUID & System.IO.Path.DirectorySeparatorChar & mvarGUID
                     DeleteFolder(path)
                 End If
             End If
@@ -751,7 +752,7 @@ LocalError:
             If Not FolderExists(PacPath) Then
                 CreateFolder(PacPath)
             End If
-            sbPath = PacPath & "\" & mvarGUID
+            sbPath = PacPath & System.IO.Path.DirectorySeparatorChar & mvarGUID
 
             fileStream = New System.IO.StreamWriter(sbPath, False)
             Try
@@ -791,7 +792,7 @@ LocalError:
                 fileStream.WriteLine(mvarReadOnly)
                 'end package export
 
-                sFilesPath = PacPath & "\F" & mvarGUID
+                sFilesPath = PacPath & System.IO.Path.DirectorySeparatorChar & "F" & mvarGUID
                 If Not FolderExists(sFilesPath) Then
                     CreateFolder(sFilesPath)
                 End If
@@ -977,7 +978,7 @@ LocalError:
                 ' The item folder sits beside the package file and is named "F" plus the GUID read
                 ' from the file. Example: PacPath C:\exp\1234 with GUID 1234 gives C:\exp\F1234,
                 ' the same folder Export creates.
-                sFile = Left(PacPath, InStrRev(PacPath, "\")) & "F" & mvarGUID
+                sFile = Left(PacPath, InStrRev(PacPath, System.IO.Path.DirectorySeparatorChar)) & "F" & mvarGUID
                 If FolderExists(sFile) Then
                     Dim sFiles() As String = System.IO.Directory.GetFiles(sFile)
                     For Each file As String In sFiles

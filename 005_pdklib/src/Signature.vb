@@ -625,7 +625,7 @@ ErrorHandler:
                 GoTo ExitAndCleanup
             End If
 
-            FilePath = RepPath + "\" + Helpers.TrimGuid(mvarGUID)
+            FilePath = RepPath & System.IO.Path.DirectorySeparatorChar & Helpers.TrimGuid(mvarGUID)
 
             'Catch exception.
             'Example: FilePath length > 259 (or 260)
@@ -659,7 +659,7 @@ ErrorHandler:
                 s.WriteLine(GlobalGUID)
                 s.WriteLine(Me.LanguageNames())
 
-                VarB = RepPath & "\S" & Helpers.TrimGuid(mvarGUID)
+                VarB = RepPath & System.IO.Path.DirectorySeparatorChar & "S" & Helpers.TrimGuid(mvarGUID)
 
                 If io.FolderExists(VarB) = False Then
                     io.CreateFolder(VarB)
@@ -846,7 +846,7 @@ ExitAndCleanup:
                     z = Split(D, "|")
                     For Each f In z
                         ' as long as the file is in the media file this is all good.
-                        PkgPath = Arch.ArchivePath + "\" + Helpers.TrimGuid(Bull.UID) + "\PKG"
+                        PkgPath = Arch.ArchivePath & System.IO.Path.DirectorySeparatorChar & Helpers.TrimGuid(Bull.UID) & System.IO.Path.DirectorySeparatorChar & "PKG"
                         If io.FolderExists(PkgPath) = True Then
 
                             For Each FilePath In Directory.GetFiles(PkgPath)
@@ -913,6 +913,7 @@ ExitAndCleanup:
                             ' The language line is consumed even when languages are not used.
                             D = s.ReadLine
                             If IsPLHost And gUseLaunguage Then
+                                Me.session = session
                                 LoadLanguages(D)
                             End If
                         End If
@@ -928,7 +929,7 @@ ExitAndCleanup:
                         End If
 
                         ' dir names 
-                        VarB = Left(RepPath, InStrRev(RepPath, "\")) + "S" + Helpers.TrimGuid(mvarGUID)
+                        VarB = Left(RepPath, InStrRev(RepPath, System.IO.Path.DirectorySeparatorChar)) + "S" + Helpers.TrimGuid(mvarGUID)
 
                         ' if the path exists for these fort the import process them if not bummer bailout.
                         If io.FolderExists(VarB) = True Then

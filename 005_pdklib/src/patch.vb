@@ -510,13 +510,13 @@ HandleError:
             WriteDebugLog(False, "<font color=Red>Patch.Export() - Begin export of patch " & mvarGUID & ".</font>", "Export")
 
             'Set the destination folder path
-            DestPath = Arch.ArchivePath & "\" & TrimGuid(mvarGUID)
+            DestPath = Arch.ArchivePath & System.IO.Path.DirectorySeparatorChar & TrimGuid(mvarGUID)
             If (FolderExists(DestPath) = False) Then
                 CreateFolder(DestPath)
             End If
 
             'Write all the Bulletin properties
-            PatchFilePath = DestPath & "\" & TrimGuid(mvarGUID)
+            PatchFilePath = DestPath & System.IO.Path.DirectorySeparatorChar & TrimGuid(mvarGUID)
             PF = New StreamWriter(PatchFilePath, False)
             Try
                 PF.WriteLine(mvarTitle)
@@ -538,7 +538,7 @@ HandleError:
 
                 'Create the CVE directory
                 If (UseCodes(session)) Then
-                    DatFilePath = DestPath & "\" & CVEPath
+                    DatFilePath = DestPath & System.IO.Path.DirectorySeparatorChar & CVEPath
                     If (FolderExists(DatFilePath) = False) Then
                         CreateFolder(DatFilePath)
                     End If
@@ -567,7 +567,7 @@ HandleError:
 
                 'Create the reports directory
                 If (RetVal) Then
-                    ReportsPath = DestPath & "\" & RptPath
+                    ReportsPath = DestPath & System.IO.Path.DirectorySeparatorChar & RptPath
                     If (FolderExists(ReportsPath) = False) Then
                         CreateFolder(ReportsPath)
                     End If
@@ -586,7 +586,7 @@ HandleError:
 
                     'Create the packages directories
                     If (RetVal) Then
-                        PackagesPath = DestPath & "\" & PkgPath
+                        PackagesPath = DestPath & System.IO.Path.DirectorySeparatorChar & PkgPath
                         If (FolderExists(PackagesPath) = False) Then
                             CreateFolder(PackagesPath)
                         End If
@@ -605,7 +605,7 @@ HandleError:
 
                         'Add all the Bulletin Packages (only if they have files)
                         If (RetVal) Then
-                            DatFilePath = DestPath & "\" & DatPath
+                            DatFilePath = DestPath & System.IO.Path.DirectorySeparatorChar & DatPath
                             If (FolderExists(DatFilePath) = False) Then
                                 CreateFolder(DatFilePath)
                             End If
@@ -613,16 +613,16 @@ HandleError:
                             For Each Package In Packages.List
                                 If (Package.FileCount > 0) Then
                                     DatFilePath = String.Empty
-                                    DatFilePath = DestPath & "\" & DatPath & "\" & Package.GUID
+                                    DatFilePath = DestPath & System.IO.Path.DirectorySeparatorChar & DatPath & System.IO.Path.DirectorySeparatorChar & Package.GUID
                                     If (FolderExists(DatFilePath) = False) Then
                                         CreateFolder(DatFilePath)
                                     End If
 
                                     'Copy package files
                                     If (gDeepCopy = True Or session.AccountType = "1") Then 'If full package (or LAM) export
-                                        ReportsPath = GetStorageDir(session) & Package.AccountGUID & "\" & Package.GUID
+                                        ReportsPath = GetStorageDir(session) & Package.AccountGUID & System.IO.Path.DirectorySeparatorChar & Package.GUID
                                         If (FolderExists(ReportsPath)) Then
-                                            CopyFolder(session, GetStorageDir(session) & Package.AccountGUID & "\" & Package.GUID, DatFilePath, True)
+                                            CopyFolder(session, GetStorageDir(session) & Package.AccountGUID & System.IO.Path.DirectorySeparatorChar & Package.GUID, DatFilePath, True)
                                             If (FolderExists(DatFilePath) = False) Then
                                                 ErrMsg = "<font color=Red>Patch.Export() - Error: Copying package.  Destination folder does not exist.</font>"
                                                 WriteDebugLog(False, ErrMsg, "")
@@ -726,8 +726,8 @@ HandleError:
 
             'Set the patch file path
             containsPkgFiles = False 'TFS-335
-            PatchPath = Arch.ArchivePath & "\" & TrimGuid(GUID)
-            FH = New StreamReader(PatchPath & "\" & TrimGuid(GUID))
+            PatchPath = Arch.ArchivePath & System.IO.Path.DirectorySeparatorChar & TrimGuid(GUID)
+            FH = New StreamReader(PatchPath & System.IO.Path.DirectorySeparatorChar & TrimGuid(GUID))
             Try
                 mvarTitle = FH.ReadLine
                 mvarIdentifier = FH.ReadLine
@@ -783,7 +783,7 @@ HandleError:
                 If (RetVal) Then
                     'Load CVE Code
                     If (UseCodes(session)) Then
-                        CodePath = PatchPath & "\" & CVEPath
+                        CodePath = PatchPath & System.IO.Path.DirectorySeparatorChar & CVEPath
                         If (FolderExists(CodePath)) Then
                             Dim CodeFiles As String() = Directory.GetFiles(CodePath)
                             For Each CodeFile As String In CodeFiles
@@ -802,7 +802,7 @@ HandleError:
 
                     'Load Reports
                     If (RetVal = True) Then
-                        ReportsPath = PatchPath & "\" & RptPath
+                        ReportsPath = PatchPath & System.IO.Path.DirectorySeparatorChar & RptPath
                         If (FolderExists(ReportsPath)) Then
                             Signatures = Directory.GetFiles(ReportsPath)
                             For Each SignatureFile As String In Signatures
@@ -823,7 +823,7 @@ HandleError:
                     If (RetVal = True) Then
                         GetBullImportStatus(Me)
 
-                        DatFilePath = PatchPath & "\" & DatPath
+                        DatFilePath = PatchPath & System.IO.Path.DirectorySeparatorChar & DatPath
                         If (FolderExists(DatFilePath)) Then
                             Dim TmpPkgList As Package() = GetPackages()
                             For Each PKG As Package In TmpPkgList
@@ -831,13 +831,13 @@ HandleError:
                                 For Each SrcFoldersPath In SubFoldersTemp
                                     If (IsPLHost) Then
                                         'Create the FENDELOR_GOLD_IMAGES account directory
-                                        RootFolderPath = GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\"
+                                        RootFolderPath = GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar
                                         If (FolderExists(RootFolderPath) = False) Then
                                             CreateFolder(RootFolderPath)
                                         End If
 
                                         'Create the temp directory
-                                        SubFolderPath = GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\TEMP\"
+                                        SubFolderPath = GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar
                                         If (FolderExists(SubFolderPath) = False) Then
                                             CreateFolder(SubFolderPath)
                                         End If
@@ -846,20 +846,20 @@ HandleError:
                                             containsPkgFiles = True
 
                                             'Move all files to temp directory first
-                                            CopyFolder(session, SrcFoldersPath, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\TEMP\" & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus), False)
+                                            CopyFolder(session, SrcFoldersPath, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus), False)
                                             containsPkgFiles = False
-                                            gPkgImportNames.Add(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\TEMP\" & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus))
+                                            gPkgImportNames.Add(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus))
                                             gPkgImportLocs.Add("00000000-0000-0000-0000-000000000000")
                                         End If
                                     Else
                                         'Create the account directory
-                                        RootFolderPath = GetStorageDir(session) & PKG.AccountGUID & "\"
+                                        RootFolderPath = GetStorageDir(session) & PKG.AccountGUID & System.IO.Path.DirectorySeparatorChar
                                         If (FolderExists(RootFolderPath) = False) Then
                                             CreateFolder(RootFolderPath)
                                         End If
 
                                         'Create the temp directory
-                                        SubFolderPath = GetStorageDir(session) & PKG.AccountGUID & "\TEMP\"
+                                        SubFolderPath = GetStorageDir(session) & PKG.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar
                                         If (FolderExists(SubFolderPath) = False) Then
                                             CreateFolder(SubFolderPath)
                                         End If
@@ -867,9 +867,9 @@ HandleError:
                                         If (Path.GetFileName(SrcFoldersPath) = TrimGuid(PKG.GUID)) Then
                                             containsPkgFiles = True
                                             'Move all files to temp directory first
-                                            CopyFolder(session, SrcFoldersPath, GetStorageDir(session) & PKG.AccountGUID & "\TEMP\" & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus), False)
+                                            CopyFolder(session, SrcFoldersPath, GetStorageDir(session) & PKG.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus), False)
                                             containsPkgFiles = False
-                                            gPkgImportNames.Add(GetStorageDir(session) & PKG.AccountGUID & "\TEMP\" & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus))
+                                            gPkgImportNames.Add(GetStorageDir(session) & PKG.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus))
                                             gPkgImportLocs.Add(PKG.AccountGUID)
                                         End If
                                     End If
@@ -1157,17 +1157,17 @@ HandleError:
 
         For Each tmpPackage In Packages.List
             tmpPackage.Delete(session)
-            Dim packPath As String = GetStorageDir(session) & tmpPackage.AccountGUID & "\" & TrimGuid(tmpPackage.GUID)
+            Dim packPath As String = GetStorageDir(session) & tmpPackage.AccountGUID & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPackage.GUID)
 
             'LS-27910  Removing the GUID folder under each ACCOUNT folder in the STORAGE folder
             If (FolderExists(packPath)) Then
-                DeleteFolder(GetStorageDir(session) & tmpPackage.AccountGUID & "\" & TrimGuid(tmpPackage.GUID))
+                DeleteFolder(GetStorageDir(session) & tmpPackage.AccountGUID & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPackage.GUID))
             End If
 
             'LS-27910  Removing the GUID folder under FENDELORGOLD in the STORAGE folder
-            Dim packGoldPath As String = GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\" & TrimGuid(tmpPackage.GUID)
+            Dim packGoldPath As String = GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPackage.GUID)
             If (FolderExists(packGoldPath)) Then
-                DeleteFolder(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000\" & TrimGuid(tmpPackage.GUID))
+                DeleteFolder(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & TrimGuid(tmpPackage.GUID))
             End If
         Next tmpPackage
 

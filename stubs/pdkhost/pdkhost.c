@@ -11,6 +11,7 @@
  */
 #include <ctype.h>
 #include <dirent.h>
+#include <iconv.h>
 #include <libgen.h>
 #include <stdint.h>
 #include <stdio.h>
@@ -311,10 +312,19 @@ static int signed_image(const char *file, const char *out)
 uint32_t WinVerifyTrust(void *hwnd, void *action, WINTRUST_DATA *data)
 {
     char file[4096], image[] = "/tmp/wintrust-XXXXXX";
-    int i = 0, status = -1;
+    int status = -1;
+    size_t units = 0;
     if (!data || !data->pFile || !data->pFile->pcwszFilePath) return TRUST_E_NOSIGNATURE;
-    for (const uint16_t *p = data->pFile->pcwszFilePath; *p && i < (int)sizeof file - 1; p++) file[i++] = (char)*p;
-    file[i] = 0;
+    /* The path comes as UTF-16; the file system here takes UTF-8. */
+    while (data->pFile->pcwszFilePath[units]) units++;
+    char *in = (char *)data->pFile->pcwszFilePath, *out = file;
+    size_t inleft = units * 2, outleft = sizeof file - 1;
+    iconv_t cd = iconv_open("UTF-8", "UTF-16LE");
+    if (cd == (iconv_t)-1) return TRUST_E_NOSIGNATURE;
+    size_t done = iconv(cd, &in, &inleft, &out, &outleft);
+    iconv_close(cd);
+    if (done == (size_t)-1) return TRUST_E_NOSIGNATURE;
+    *out = 0;
     int fd = mkstemp(image);
     if (fd < 0) return TRUST_E_NOSIGNATURE;
     close(fd);

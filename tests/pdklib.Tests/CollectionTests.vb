@@ -83,4 +83,61 @@ Public Class CollectionTests
         Assert.Equal("file check", fpBack.Name)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PackagesAndSignaturesExportAndImportThroughFolders()
+        Using server As New RefusingServer
+        Dim session As Session = server.NewSession()
+        Dim archive As New PatchArchive
+        Dim patch As New Patch
+        patch.UID = "{99999999-0000-0000-0000-000000000000}"
+        Dim patchFolder As String = Path.Combine(archive.ArchivePath, Helpers.TrimGuid(patch.UID))
+
+        Dim pkg As New Package
+        pkg.GUID = "11111111-0000-0000-0000-000000000001"
+        pkg.Name = "tools"
+        pkg.FileItems = New FileItems
+        pkg.OSTypes = New List(Of String)
+        pkg.Description = "tools"
+        pkg.PreScript = New Script : pkg.PostScript = New Script : pkg.CommandScript = New Script
+        pkg.PreScript.ScriptText = "" : pkg.PostScript.ScriptText = "" : pkg.CommandScript.ScriptText = ""
+        Dim names() As String = {"a.exe", "b.dll"}
+        For Each name As String In names
+            Dim item As New FileItem
+            item.ID = Guid.NewGuid().ToString()
+            item.FileName = name
+            pkg.FileItems.Add(item)
+        Next
+        Dim pkgFolder As String = Path.Combine(patchFolder, "PKG")
+        Assert.True(pkg.Export(session, archive, pkgFolder))
+        For Each item As FileItem In pkg.FileItems.List
+            Assert.True(File.Exists(Path.Combine(pkgFolder, "F" & pkg.GUID, item.ID)))
+        Next
+        ' Without the PLUS database the OS lookup leaves its error on the session, so the import
+        ' stops after the first file item it finds beside the package file.
+        Dim pkgBack As New Package
+        pkgBack.Import(session, archive, pkg.GUID, Path.Combine(pkgFolder, pkg.GUID), patch)
+        Assert.Equal("tools", pkgBack.Name)
+        Assert.Contains(pkgBack.FileItems.List(0).FileName, names)
+
+        Dim sig As New Signature
+        sig.GUID = "{22222222-0000-0000-0000-000000000002}"
+        sig.Title = "check"
+        sig.Description = "checks a file"
+        sig.FingerPrints = New FingerPrints
+        Dim fp As New FingerPrint
+        fp.GUID = "{33333333-0000-0000-0000-000000000003}"
+        fp.Name = "file check"
+        fp.Definition = "<contents>x</contents>"
+        sig.FingerPrints.Add(fp)
+        Dim rptFolder As String = Path.Combine(patchFolder, "RPT")
+        Directory.CreateDirectory(rptFolder)
+        Assert.True(sig.Export(session, archive, rptFolder))
+        Dim sigBack As New Signature
+        Assert.True(sigBack.Import(session, archive, sig.GUID, Path.Combine(rptFolder, Helpers.TrimGuid(sig.GUID)), patch))
+        Assert.Equal("check", sigBack.Title)
+        Assert.Equal("file check", sigBack.FingerPrints.List.Single().Name)
+        archive.Close()
+        End Using
+    End Sub
 End Class

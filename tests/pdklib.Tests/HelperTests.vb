@@ -61,12 +61,15 @@ Public Class HelperTests
     Public Sub CommandLineFlagsSetImportMode()
         Dim session As New Session
         session.AccountType = 2
-        ParseCommand(session, "-i -u ""admin"" -s ""server1"" -p ""secret"" -plf ""one.plf|two.plf""")
+        ParseCommand(session, "-i -plf ""one.plf|two.plf"" -u ""admin"" -s ""server1"" -p ""secret""")
         Assert.True(ImportOnly)
         Assert.True(UnattendedImport)
         Assert.Equal("server1", gServerName)
+        Assert.Equal("secret", gServerPass)
         Assert.Equal(New String() {"one.plf", "two.plf"}, colImportFiles.ToArray())
 
+        ParseCommand(session, "-i -plf ""one.plf"" -u ""admin"" -s ""server1""")
+        Assert.False(UnattendedImport)
         ParseCommand(session, "-x")
         Assert.False(ImportOnly)
     End Sub

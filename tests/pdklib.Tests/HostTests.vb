@@ -59,7 +59,7 @@ Public Class HostTests
         Dim unsigned As String = PackedPlf("unsigned.plf")
         gPVKFile = folder & "/key.pvk"
         gSPCFile = folder & "/cert.spc"
-        Dim signed As String = PackedPlf("signed.plf")
+        Dim signed As String = PackedPlf("Prüfung.plf")
 
         Dim archive As New PatchArchive
         Assert.True(archive.LoadPLF(New Session, signed, True))
