@@ -794,6 +794,8 @@ ExitAndCleanup:
                 Return False
             End If
 
+            ' As in LoadSignature, the member session serves LoadLanguages and later calls.
+            Me.session = session
             s = New StreamReader(RepPath)
 
             Try
@@ -913,7 +915,6 @@ ExitAndCleanup:
                             ' The language line is consumed even when languages are not used.
                             D = s.ReadLine
                             If IsPLHost And gUseLaunguage Then
-                                Me.session = session
                                 LoadLanguages(D)
                             End If
                         End If
