@@ -38,6 +38,10 @@ namespace Fendelor.Tests
 
             // A child that closes its output and keeps running is killed and reported as failed.
             Assert.False(Cmd.Run("/bin/sh", "-c \"exec >&-; sleep 5\"", 200).First);
+            // So is one that keeps its output open past the limit.
+            Assert.False(Cmd.Run("/bin/sleep", "5", 200).First);
+            // A shown window's output is not read, with or without a time limit.
+            Assert.Equal(string.Empty, Cmd.Run("/bin/true", "", 0, true));
         }
 
         [Fact]

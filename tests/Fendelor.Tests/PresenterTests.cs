@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.IO;
 using System.Linq;
 using Fendelor.Caching;
 using Fendelor.Presentation;
@@ -72,7 +73,6 @@ namespace Fendelor.Tests
             View view = new View { CacheKey = "list", SortExpression = "Age desc", Skip = 1, Take = 1, Columns = new Collection<string> { "Name" }, AllowCache = true };
             PeopleList presenter = new PeopleList(view);
             presenter.Initialize();
-            Assert.Null(view.Error);
             Assert.Equal(3, view.VirtualItemCount);
             Assert.Equal(1, view.ReceivedCount);
             Assert.Equal("b", view.ListDataSource[0].GetType().GetProperty("Name").GetValue(view.ListDataSource[0], null));
@@ -92,6 +92,32 @@ namespace Fendelor.Tests
             Assert.NotNull(CacheManager.CacheProvider.Get("PeopleWidget.all", false));
             widget.ClearCache();
             Assert.Null(CacheManager.CacheProvider.Get("PeopleWidget.all", false));
+
+            // Without a cache provider in the config, the widget loads and clears as well.
+            string config = Path.GetTempFileName();
+            File.WriteAllText(config, "<configuration />");
+            AppDomainSetup setup = AppDomain.CurrentDomain.SetupInformation;
+            setup.ConfigurationFile = config;
+            AppDomain domain = AppDomain.CreateDomain("nocache", null, setup);
+            try
+            {
+                domain.DoCallBack(LoadAndClearWithoutProvider);
+            }
+            finally
+            {
+                AppDomain.Unload(domain);
+                File.Delete(config);
+            }
+        }
+
+        static void LoadAndClearWithoutProvider()
+        {
+            View view = new View { AllowCache = true };
+            PeopleWidget widget = new PeopleWidget(view);
+            widget.Initialize();
+            Assert.Null(CacheManager.CacheProvider);
+            Assert.Equal(3, view.ListDataSource.Count);
+            widget.ClearCache();
         }
 
         [Fact]

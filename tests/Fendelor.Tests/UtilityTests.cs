@@ -46,6 +46,29 @@ namespace Fendelor.Tests
             Assert.Equal("hello", System.Text.Encoding.ASCII.GetString(files[0].FileBytes));
             Assert.True(FileManager.DeleteFile(path));
             Assert.False(File.Exists(path));
+
+            // A writer that cannot seek leaves the sizes in a data descriptor after each entry.
+            UnseekableStream stream = new UnseekableStream();
+            using (ZipOutputStream zip = new ZipOutputStream(stream))
+            {
+                foreach (string name in new[] { "a.txt", "b.txt" })
+                {
+                    zip.PutNextEntry(new ZipEntry(name));
+                    byte[] data = System.Text.Encoding.ASCII.GetBytes(name + " text");
+                    zip.Write(data, 0, data.Length);
+                }
+            }
+            byte[] archive = stream.ToArray();
+            Assert.Equal(new[] { "a.txt text", "b.txt text" },
+                FileManager.UnzipFileToMemory(new MemoryStream(archive)).Select(f => System.Text.Encoding.ASCII.GetString(f.FileBytes)));
+            // An archive that breaks off in its second entry gives no files, not the first alone.
+            int second = System.Text.Encoding.ASCII.GetString(archive).IndexOf("b.txt");
+            Assert.Empty(FileManager.UnzipFileToMemory(new MemoryStream(archive, 0, second + 8)));
+        }
+
+        private class UnseekableStream : MemoryStream
+        {
+            public override bool CanSeek { get { return false; } }
         }
 
         [Fact]
@@ -94,6 +117,18 @@ namespace Fendelor.Tests
             GroupResult[] results = groups.Cast<GroupResult>().ToArray();
             Assert.Equal(3, results[0].Key);
             Assert.Equal(2, results[0].Count);
+
+            System.Globalization.CultureInfo culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                // A decimal comma does not split a number into two columns.
+                Assert.Equal("\"a\",1.5" + Environment.NewLine, new[] { new { Name = "a", Price = 1.5 } }.AsCsv());
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+            }
         }
 
         static void GeneratePassword()
@@ -123,10 +158,12 @@ namespace Fendelor.Tests
             WebRequest other = WebRequest.Create("https://localhost/service/b");
 
             Assert.False(check(request, null, null, SslPolicyErrors.RemoteCertificateChainErrors));
-            CertificatePolicy.AddIgnoreCertificateErrorPath("/service/a");
+            CertificatePolicy.AddIgnoreCertificateErrorPath("https://localhost/service/a");
             Assert.True(check(request, null, null, SslPolicyErrors.RemoteCertificateChainErrors));
+            // The same path on another host is still checked.
+            Assert.False(check(WebRequest.Create("https://example.org/service/a"), null, null, SslPolicyErrors.RemoteCertificateChainErrors));
 
-            CertificatePolicy.AddIgnoreCertificateNameErrorPath("/service/b");
+            CertificatePolicy.AddIgnoreCertificateNameErrorPath("https://localhost/service/b");
             Assert.True(check(other, null, null, SslPolicyErrors.RemoteCertificateNameMismatch));
             Assert.False(check(other, null, null, SslPolicyErrors.RemoteCertificateChainErrors));
         }

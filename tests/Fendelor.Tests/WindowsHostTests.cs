@@ -12,6 +12,9 @@ namespace Fendelor.Tests
         public void PasswordExpiryNeedsADomainQualifiedName()
         {
             Assert.Equal(-1, UserDirectory.GetPasswordExpirationDaysLeft("alice"));
+            // A failed lookup is thrown to a caller that asks for it, not shown as a never-expiring password.
+            Assert.Equal(-1, UserDirectory.GetPasswordExpirationDaysLeft("alice", "DOMAIN"));
+            Assert.ThrowsAny<Exception>(() => UserDirectory.GetPasswordExpirationDaysLeft("alice", "DOMAIN", true));
         }
 
         [Fact]

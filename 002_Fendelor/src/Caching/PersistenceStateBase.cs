@@ -18,7 +18,8 @@ namespace Fendelor.Caching
         {
             get
             {
-                // Loads the element lazily. It returns null when there is no cache provider.
+                // Loads the element lazily. Without a cache provider the element is kept by this
+                // instance alone.
                 return loadPersistenceState();
             }
         }
@@ -73,6 +74,10 @@ namespace Fendelor.Caching
                         this._persistenceXElement = new XElement("Items");
                         savePersistenceState();
                     }
+                }
+                else
+                {
+                    this._persistenceXElement = new XElement("Items");
                 }
             }
             return this._persistenceXElement;

@@ -157,10 +157,11 @@ namespace Fendelor.Extensions
 
             double dummy;
             // A non-string whose text parses as a double under the current culture is written
-            // bare, for example 42. Anything else, such as a date, is quoted.
+            // bare in the invariant culture, for example 1.5, so a decimal comma cannot split the
+            // column. Anything else, such as a date, is quoted.
             if (double.TryParse(item.ToString(), out dummy))
             {
-                return StringExtender.With("{0}", item);
+                return Convert.ToString(item, System.Globalization.CultureInfo.InvariantCulture);
             }
             return StringExtender.With("\"{0}\"", item);
         }
@@ -183,7 +184,7 @@ namespace Fendelor.Extensions
                 // "abcd efgh" (9 characters). Adding "ij" would need 9+2+1=12, so a new chunk
                 // starts. An item longer than the limit is still added whole, so a chunk can
                 // exceed the limit.
-                if ((stringLengthChecker.Length + itemToAdd.Length + 1) > limit)
+                if (stringLengthChecker.Length > 0 && (stringLengthChecker.Length + itemToAdd.Length + 1) > limit)
                 {
                     returnValue.Add(stringLengthChecker.ToString());
                     stringLengthChecker.Length = 0;

@@ -155,12 +155,11 @@ namespace Fendelor.IO
                                 // Entries with no name are skipped.
                                 if (!string.IsNullOrEmpty(theEntry.Name))
                                 {
-                                    // zis.Length is the entry's declared size; the cast to int
-                                    // limits an entry to int.MaxValue bytes.
-                                    byte[] bytes = new byte[(int)zis.Length];
-
-                                    // One Read call is made and its count is ignored.
-                                    zis.Read(bytes, 0, (int)zis.Length);
+                                    // The entry is read to its end, so an entry whose size is
+                                    // only in a trailing data descriptor is read whole too.
+                                    MemoryStream entryStream = new MemoryStream();
+                                    zis.CopyTo(entryStream);
+                                    byte[] bytes = entryStream.ToArray();
 
                                     // The whole archive is held in memory, one array per entry.
                                     unzippedFiles.Add(new UnZippedFile(theEntry.Name, bytes));
@@ -181,6 +180,7 @@ namespace Fendelor.IO
             catch (Exception e)
             {
                 Logger.Log(LogLevel.Error, e);
+                unzippedFiles.Clear();
             }
 
             return unzippedFiles;
@@ -207,11 +207,10 @@ namespace Fendelor.IO
                     {
                         if (!string.IsNullOrEmpty(theEntry.Name))
                         {
-                            // Sized from the entry's declared length, the same as the path
-                            // overload.
-                            byte[] bytes = new byte[(int)zis.Length];
-
-                            zis.Read(bytes, 0, (int)zis.Length);
+                            // Read to the entry's end, the same as the path overload.
+                            MemoryStream entryStream = new MemoryStream();
+                            zis.CopyTo(entryStream);
+                            byte[] bytes = entryStream.ToArray();
 
                             unzippedFiles.Add(new UnZippedFile(theEntry.Name, bytes));
 
@@ -227,6 +226,7 @@ namespace Fendelor.IO
             catch (Exception e)
             {
                 Logger.Log(LogLevel.Error, e);
+                unzippedFiles.Clear();
             }
 
             return unzippedFiles;

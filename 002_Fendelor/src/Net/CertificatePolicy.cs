@@ -26,8 +26,8 @@ namespace Fendelor.Net
         /// <summary>
         /// Once <see cref="SetCertificatePolicy"/> is called, we will pseudo-handle certificate validation
         /// in .NET -- this function is a callback for all .NET WebRequests -- return true for
-        /// <paramref name="sslPolicyErrors"/> == <see cref="SslPolicyErrors.None" /> or when the request path
-        /// matches one of the registered ignore paths.
+        /// <paramref name="sslPolicyErrors"/> == <see cref="SslPolicyErrors.None" /> or when the request's
+        /// scheme, host and path match one of the registered ignore paths.
         /// </summary>
         /// <param name="sender"><see cref="object" /> of <see cref="WebRequest" /> type; never null</param>
         /// <param name="certificate">required but unused</param>
@@ -45,8 +45,9 @@ namespace Fendelor.Net
 
                     if (request != null)
                     {
-                        if (ignoreCertificateError(request.RequestUri.AbsolutePath) ||
-                            sslPolicyErrors == SslPolicyErrors.RemoteCertificateNameMismatch && ignoreCertificateNameError(request.RequestUri.AbsolutePath)
+                        string path = request.RequestUri.GetLeftPart(UriPartial.Path);
+                        if (ignoreCertificateError(path) ||
+                            sslPolicyErrors == SslPolicyErrors.RemoteCertificateNameMismatch && ignoreCertificateNameError(path)
                             )
                         {
                             ret = true;
@@ -99,7 +100,7 @@ namespace Fendelor.Net
         /// <summary>
         /// Adds a uri path that will be permitted to have a bad certificate.
         /// </summary>
-        /// <param name="path"></param>
+        /// <param name="path">scheme, host and path, such as https://host/service</param>
         public static void AddIgnoreCertificateErrorPath(string path)
         {
             if (!ignoreCertificateError(path))
@@ -109,7 +110,7 @@ namespace Fendelor.Net
         /// <summary>
         /// Adds a uri path that will be permitted to have a certificate name mismatch.
         /// </summary>
-        /// <param name="path"></param>
+        /// <param name="path">scheme, host and path, such as https://host/service</param>
         public static void AddIgnoreCertificateNameErrorPath(string path)
         {
             if (!ignoreCertificateNameError(path))

@@ -53,7 +53,7 @@ namespace Fendelor.Presentation
         /// </summary>
         public virtual void ClearCache()
         {
-            if (CacheManager.CacheProvider.Get(this.GetCacheKey(), false) != null)
+            if (CacheManager.CacheProvider != null && CacheManager.CacheProvider.Get(this.GetCacheKey(), false) != null)
             {
                 CacheManager.CacheProvider.Remove(this.GetCacheKey(), false);
             }
@@ -77,7 +77,7 @@ namespace Fendelor.Presentation
             get
             {
                 bool retVal = false;
-                object dataPresenterData = CacheManager.CacheProvider.Get(this.GetCacheKey(), false);
+                object dataPresenterData = CacheManager.CacheProvider == null ? null : CacheManager.CacheProvider.Get(this.GetCacheKey(), false);
                 retVal = dataPresenterData != null && dataPresenterData is Exception;
                 return retVal;
             }

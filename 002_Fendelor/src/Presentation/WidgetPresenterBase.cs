@@ -61,8 +61,8 @@ namespace Fendelor.Presentation
 		public override void ClearCache()
 		{
 			// Both calls pass false as a second argument, matching the reads and writes in
-			// GetCachedDataSource.
-			if (CacheManager.CacheProvider.Get(GetCacheKey(), false) != null)
+			// GetCachedDataSource; without a provider there is nothing to clear.
+			if (CacheManager.CacheProvider != null && CacheManager.CacheProvider.Get(GetCacheKey(), false) != null)
 			{
 				CacheManager.CacheProvider.Remove(GetCacheKey(), false);
 			}

@@ -18,15 +18,15 @@ namespace Fendelor.Processes
 			proc.StartInfo.CreateNoWindow = true;
 			proc.Start();
 
-			// ReadToEnd blocks until the process closes its output, so the time limit below only
-			// covers the time after output ends.
-			outPutString = proc.StandardOutput.ReadToEnd();
+			// Output is read while waiting, so the time limit covers a child that keeps its output open.
+			System.Threading.Tasks.Task<string> output = proc.StandardOutput.ReadToEndAsync();
 			proc.WaitForExit(milliseconds);
 			if (!proc.HasExited)
 			{
 				proc.Kill();
 				proc.WaitForExit();
 			}
+			outPutString = output.Result;
 
 			return new Pair<bool, string>(proc.ExitCode == 0, outPutString);
 		}
@@ -59,7 +59,10 @@ namespace Fendelor.Processes
 
 			if (timeout <= 0)
 			{
-				outPutString = proc.StandardOutput.ReadToEnd();
+				if (!showWindow)
+				{
+					outPutString = proc.StandardOutput.ReadToEnd();
+				}
 				proc.WaitForExit();
 				return outPutString;
 			}

@@ -1093,13 +1093,12 @@ namespace Fendelor.Win32
                     // of bytes copied.
                     retCode = RegQueryIntValueEx(subHkey, value, 0, out lpType, temp, ref lpdwBufferLen);
 
-                    if (retCode == 0)
+                    if (retCode == 0 && lpdwBufferLen >= 4)
                     {
                         // BitConverter reads the first four bytes in the machine's byte order,
                         // which is little-endian on x86 and x64. A REG_DWORD of 300 stored as 2C
                         // 01 00 00 gives 300. lpType is not consulted, so any value with at least
-                        // four bytes is converted. Shorter data makes BitConverter throw
-                        // ArgumentException, which is not caught here.
+                        // four bytes is converted. Shorter data is reported and gives false.
                         rvalue = BitConverter.ToInt32(temp, 0);
                         retval = true;
                     }

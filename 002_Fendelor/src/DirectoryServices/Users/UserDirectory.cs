@@ -160,7 +160,7 @@ namespace Fendelor.DirectoryServices.Users
 
 		/// <summary>
 		/// Returns -1 when the password never expires, MaxPasswordAge is -1, or any lookup fails;
-		/// errors are logged, not rethrown.
+		/// errors are logged, and rethrown when throwOnError is set.
 		/// </summary>
 		public static int GetPasswordExpirationDaysLeft(string userName, string domainName, bool throwOnError)
 		{
@@ -211,10 +211,20 @@ namespace Fendelor.DirectoryServices.Users
 			catch (System.Runtime.InteropServices.COMException comExc)
 			{
 				Logger.Log(LogLevel.Error, comExc);
+
+				if (throwOnError)
+				{
+					throw;
+				}
 			}
 			catch (Exception exc)
 			{
 				Logger.Log(LogLevel.Error, exc);
+
+				if (throwOnError)
+				{
+					throw;
+				}
 			}
 
 			return passwordExpirationDaysLeft;
