@@ -15,8 +15,7 @@ using Fendelor.InstallManager.InstallTool.Utility;
 namespace Fendelor.InstallManager.InstallTool
 {
     /// <summary>
-    /// Settings for one run; ArchivePath defaults to the section-name constant, and SectionName has
-    /// no default so it must be set before running.
+    /// Settings for one run; SectionName defaults to "install", and ArchivePath has no default.
     /// </summary>
     public class InstallToolConfig
     {
@@ -29,7 +28,7 @@ namespace Fendelor.InstallManager.InstallTool
 
         public InstallToolConfig()
         {
-            ArchivePath = DefaultSectionName;
+            SectionName = DefaultSectionName;
             ArchivePassword = DefaultPassword;
             IncludeLEMSSServerVariables = false;
             IsDebugMode = false;

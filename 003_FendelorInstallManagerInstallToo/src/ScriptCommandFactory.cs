@@ -28,7 +28,7 @@ namespace Fendelor.InstallManager.InstallTool
             {
                 using (MemoryStream xmlStream = new MemoryStream(Encoding.UTF8.GetBytes(xml)))
                 {
-                    XmlReader reader = XmlReader.Create(xmlStream);
+                    XmlReader reader = XmlReader.Create(xmlStream, new XmlReaderSettings { ConformanceLevel = ConformanceLevel.Fragment });
                     reader.Read();
                     while (!reader.EOF)
                     {

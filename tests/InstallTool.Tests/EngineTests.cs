@@ -22,6 +22,10 @@ namespace InstallTool.Tests
             Assert.Equal("12", runner.Var("mine"));
             Assert.Null(runner.Var("other"));
             Assert.Contains("Command: Line 4: Var mine", runner.Events);
+
+            // A caller that names no section runs "install".
+            runner.Run(new InstallToolConfig { InitialScriptPath = runner.PathOf("script.xml") });
+            Assert.Equal("12", runner.Var("mine"));
         }
 
         [Fact]

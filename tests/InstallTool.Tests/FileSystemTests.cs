@@ -119,10 +119,17 @@ namespace InstallTool.Tests
         [Fact]
         public void XmlEditsAreAppliedAndRolledBack()
         {
-            string original = "<configuration><appSettings><add key='a' value='1'/><add key='b' value='2'/></appSettings><old/></configuration>";
+            string original = "<configuration><appSettings><add key='a' value='1'/><add key='b' value='2'/></appSettings><old>t</old></configuration>";
             string file = Write("web.config", original);
             Write("params.xml", "<add key='c' value='3'/>");
-            string rollback = runner.RunWithRollback(@"<xmledit action='add' filename='web.config' xpath='/configuration/appSettings' insert='into' parametersfile='params.xml'/>
+            // Each node's own old value is restored; merging matching text adds nothing.
+            string rollback = runner.RunWithRollback(@"<xmledit action='setattribute' filename='web.config' xpath='/configuration/appSettings/add' attributename='value' attributevalue='9'/>
+<xmledit action='add' filename='web.config' xpath='/configuration' insert='into' merge='true'>
+<parameters>
+<old>t</old>
+</parameters>
+</xmledit>
+<xmledit action='add' filename='web.config' xpath='/configuration/appSettings' insert='into' parametersfile='params.xml'/>
 <xmledit action='add' filename='web.config' xpath='/configuration/appSettings/add[1]' insert='before'>
 <parameters>
 <add key='first' value='0'/>

@@ -32,8 +32,10 @@ namespace InstallTool.Tests
         public void RegistryKeysAndValuesAreWrittenReadAndRolledBack()
         {
             Registry.SetValue(@"HKEY_LOCAL_MACHINE\Software\ItApp", "Mode", "old");
+            Registry.SetValue(@"HKEY_LOCAL_MACHINE\Software\ItApp", "Home", "%HOME%/x", RegistryValueKind.ExpandString);
             string rollback = runner.RunWithRollback(@"<registry action='add' key='Software\ItApp\Sub'/>
 <registry action='update' key='Software\ItApp' valuename='Mode' valuedata='new'/>
+<registry action='update' key='Software\ItApp' valuename='Home' valuedata='plain'/>
 <registry action='add' key='Software\ItApp' valuename='Count' valuedata='7' valuekind='dword'/>
 <registry action='add' key='Software\ItApp' valuename='Big' valuedata='8589934592' valuekind='qword'/>
 <registry action='add' key='Software\ItApp' valuename='Paths' valuedata='a,b' valuekind='multistring'/>
@@ -49,6 +51,7 @@ namespace InstallTool.Tests
 
             runner.Rollback(rollback);
             Assert.Equal("old", Value(@"Software\ItApp", "Mode"));
+            Assert.Equal("%HOME%/x", Registry.LocalMachine.OpenSubKey(@"Software\ItApp").GetValue("Home", null, RegistryValueOptions.DoNotExpandEnvironmentNames));
             Assert.Null(Value(@"Software\ItApp", "Count"));
             Assert.Null(Registry.LocalMachine.OpenSubKey(@"Software\ItApp\Sub"));
             // Mono's registry keeps keys deleted by a name ending in "\" in its cache, so the
@@ -60,6 +63,7 @@ namespace InstallTool.Tests
             runner.Rollback(rollback);
             Assert.Equal("old", Value(@"Software\ItApp", "Mode"));
 
+            Registry.LocalMachine.CreateSubKey(@"Software\ItApp\Child").Close();
             runner.Run("<section name='install'>\n<registry action='delete' key='Software\\ItApp'/>\n</section>");
             Assert.Null(Registry.LocalMachine.OpenSubKey(@"Software\ItApp"));
 
@@ -119,6 +123,15 @@ namespace InstallTool.Tests
 
             runner.Rollback(rollback);
             Assert.False(Running(bg));
+
+            // Stopping one pid succeeds while another process of the same name runs on.
+            runner.Run("<section name='install'>\n<process action='start' command='itsleeper' arguments='30' asynch='true' varout='one'/>\n"
+                + "<process action='start' command='itsleeper' arguments='30' asynch='true' varout='named'/>\n</section>");
+            int one = int.Parse(runner.Var("one.pid"));
+            named = int.Parse(runner.Var("named.pid"));
+            runner.Run("<section name='install'>\n<process action='stop' command='itsleeper' pid='" + one + "'/>\n</section>");
+            Assert.False(Running(one));
+            Assert.True(Running(named));
 
             runner.Run("<section name='install'>\n<process action='stop' command='itsleeper'/>\n</section>");
             Assert.False(Running(named));

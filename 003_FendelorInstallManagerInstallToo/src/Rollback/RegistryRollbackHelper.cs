@@ -213,9 +213,10 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
 
                     foreach (string valueName in key.GetValueNames())
                     {
-                        object value = key.GetValue(valueName);
+                        // Read unexpanded with its own kind, so an expandable string comes back as one.
+                        object value = key.GetValue(valueName, null, RegistryValueOptions.DoNotExpandEnvironmentNames);
 
-                        result.Add(SetRegistryValueOnRollback(hive, subkey, valueName, value));
+                        result.Add(SetRegistryValueOnRollback(hive, subkey, valueName, value, key.GetValueKind(valueName)));
                     }
 
                     // The order is children, values, security, then create. After reversal the key

@@ -77,7 +77,9 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             }
             else
             {
+                RollbackInstance directory_ri = Context.Rollback.DirectoryOps.RestoreDirectorySecurityOnRollback(Dirname);
                 FileUtility.ClearDirectorySecurity(Dirname);
+                directory_ri.Commit();
             }
         }
 
@@ -151,20 +153,19 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                     // path is stripped there too.
                     string strResult = strFilef.Replace(strFiled, "");
 
-                    // These tests compare against the raw Dirname, while the stripping above uses
-                    // the backslash form, so a Dirname written with forward slashes matches only
-                    // entries whose names still contain forward slashes.
-                    if (e.IsDirectory && Recursive && strFilef.StartsWith(Dirname))
+                    // These tests compare the normalized forms, so Dirname may be written with
+                    // either slash.
+                    if (e.IsDirectory && Recursive && strFilef.StartsWith(strFiled))
                     {
                         extract = true;
                     }
 
-                    if (e.IsDirectory && !Recursive && strFilef == Dirname)
+                    if (e.IsDirectory && !Recursive && strFilef == strFiled)
                     {
                         extract = true;
                     }
 
-                    if (!e.IsDirectory && strFilef.StartsWith(Dirname))
+                    if (!e.IsDirectory && strFilef.StartsWith(strFiled))
                     {
                         extract = true;
                     }

@@ -68,8 +68,11 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                     ,this.Logname), RegistryMode.Auto);
 
                 // Get all the Event Sources for this log
-                RegistryKey key = Registry.LocalMachine.OpenSubKey(eventKey);
-                string[] subkeys = key.GetSubKeyNames();
+                string[] subkeys;
+                using (RegistryKey key = Registry.LocalMachine.OpenSubKey(eventKey))
+                {
+                    subkeys = key.GetSubKeyNames();
+                }
 
                 // Build a rollback instance for each event
                 foreach (string sKeyName in subkeys)

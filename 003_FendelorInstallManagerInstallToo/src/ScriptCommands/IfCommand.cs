@@ -323,8 +323,9 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 			user.RefreshCache(propertiestoload);
 			byte[] temp = new byte[0];
 			// tokengroups holds the SIDs of every group the user belongs to, directly or through
-			// nesting, which is why RefreshCache must load it first.
-			foreach (object token in (IEnumerable<object>)user.Properties["tokengroups"].Value)
+			// nesting, which is why RefreshCache must load it first. The collection gives one SID
+			// per value, however many there are.
+			foreach (object token in user.Properties["tokengroups"])
 			{
 				if (token is byte[])
 				{

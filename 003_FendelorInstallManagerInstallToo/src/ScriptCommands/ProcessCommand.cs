@@ -255,7 +255,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 
         /// <summary>
         /// Stops processes by pid when one is given, otherwise by process name equal to Command;
-        /// afterwards it fails if any process with that name remains.
+        /// afterwards it fails if the pid, or any process with that name, remains.
         /// </summary>
         protected void StopProcess()
         {
@@ -309,18 +309,26 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 }
             }
 
-            // This check always runs by Command name, even when a pid was given, and
-            // ContinueOnError does not suppress it.
-            procs = Process.GetProcessesByName(Command);
+            // The check covers the given pid, or else every process named Command; with
+            // ContinueOnError it is logged.
+            procs = PID != -1 ? Array.FindAll(procs, p => !p.HasExited) : Process.GetProcessesByName(Command);
             if (procs.Length > 0)
             {
-                throw new Exception(String.Format("Not all processes of pattern {0} could be killed.", Command));
+                string message = String.Format("Not all processes of pattern {0} could be killed.", Command);
+                if (ContinueOnError)
+                {
+                    LogAndNotify(message, null);
+                }
+                else
+                {
+                    throw new Exception(message);
+                }
             }
         }
 
         /// <summary>
         /// Matches by file name without extension, then keeps only processes whose main module path
-        /// equals Command exactly, case-sensitively.
+        /// equals Command, ignoring case; a process that cannot be inspected is passed over.
         /// </summary>
         protected void StopProcessByPath()
         {
@@ -331,9 +339,16 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             {
                 foreach (Process p in procs)
                 {
-                    // MainModule can throw for processes the caller cannot inspect, which would
-                    // end the loop with an exception.
-                    if (p != null && string.Equals(p.MainModule.FileName, Command, StringComparison.Ordinal))
+                    string moduleFileName;
+                    try
+                    {
+                        moduleFileName = p.MainModule.FileName;
+                    }
+                    catch (Exception)
+                    {
+                        continue;
+                    }
+                    if (p != null && string.Equals(moduleFileName, Command, StringComparison.OrdinalIgnoreCase))
                     {
                         if (Recursive)
                         {

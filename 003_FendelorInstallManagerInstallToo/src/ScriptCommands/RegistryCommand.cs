@@ -143,9 +143,9 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 // afterwards.
                 RollbackInstance subRb = Context.Rollback.RegistryOps.RestoreRegistrySubkeyStructureOnRollback(hive, subkey);
 
-                // DeleteSubKey only removes a key with no subkeys; with throwOnMissingSubKey false
-                // a key that vanished since the check does not throw.
-                hkey.DeleteSubKey(subkey, false);
+                // The whole tree goes, as recorded above; with throwOnMissingSubKey false a key
+                // that vanished since the check does not throw.
+                hkey.DeleteSubKeyTree(subkey, false);
 
                 // Commit runs only if the delete did not throw, so a failed delete leaves no undo
                 // entry.
@@ -188,8 +188,8 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 hkey = hkey.OpenSubKey(subkey, true);
                 if (hkey != null)
                 {
-                    object val = hkey.GetValue(name);
-                    RollbackInstance subRb = Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, name, val);
+                    object val = hkey.GetValue(name, null, RegistryValueOptions.DoNotExpandEnvironmentNames);
+                    RollbackInstance subRb = Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, name, val, hkey.GetValueKind(name));
 
                     hkey.DeleteValue(name, false);
                     subRb.Commit();
@@ -212,8 +212,9 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
         {
             string fullyqualifiedname = string.Format(@"{0}\{1}", GetHiveName(hive), subkey);
 
-            // Get value for rollback
-            object orig = Registry.GetValue(fullyqualifiedname, name, null);
+            // Get value for rollback, unexpanded and with its kind
+            RegistryKey origKey = (hive == HiveType.CurrentUser ? Registry.CurrentUser : Registry.LocalMachine).OpenSubKey(subkey);
+            object orig = origKey == null ? null : origKey.GetValue(name, null, RegistryValueOptions.DoNotExpandEnvironmentNames);
             
             // Do rollback
             RollbackInstance subrb = new RollbackInstance();
@@ -228,7 +229,11 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             }
             else
             {
-                subrb.Add(Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, name, orig));
+                subrb.Add(Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, name, orig, origKey.GetValueKind(name)));
+            }
+            if (origKey != null)
+            {
+                origKey.Close();
             }
 
             // Do the set
@@ -355,9 +360,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 RegistryRights rr = RegistryUtility.ParseRegistryRightsString(RegistryRightsString);
                 RollbackInstance subRb = Context.Rollback.RegistryOps.AddRegistryKeySecurityOnRollback(Hive, hkey, Account, rr, AccessControlType);
 
-                // The removal always targets Allow rules, whatever accesscontroltype the script
-                // gives.
-                RegistryUtility.RemoveSecurity(hkey, Account, rr, AccessControlType.Allow);
+                RegistryUtility.RemoveSecurity(hkey, Account, rr, AccessControlType);
 
                 subRb.Commit();
             }

@@ -202,14 +202,17 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 {
                     match = true;
                     // The sibling may have extra attributes; only the inserted node's attributes
-                    // must match it.
-                    foreach (XmlAttribute attribute in nodeToInsert.Attributes)
+                    // must match it. A text node has none.
+                    if (nodeToInsert.Attributes != null)
                     {
-                        XmlAttribute attr = sibling.Attributes[attribute.Name];
-                        if (attr == null || attr.Value != attribute.Value)
+                        foreach (XmlAttribute attribute in nodeToInsert.Attributes)
                         {
-                            match = false;
-                            break;
+                            XmlAttribute attr = sibling.Attributes[attribute.Name];
+                            if (attr == null || attr.Value != attribute.Value)
+                            {
+                                match = false;
+                                break;
+                            }
                         }
                     }
 
@@ -301,15 +304,15 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 // Check existence of the attribute
                 if( attribute != null )
                 {
-                    // Rollback to the old value
-                    instanceList.Add(Context.Rollback.FileOps.SetAttributeOnRollback(Filename, XPath, AttributeName, attribute.Value));
+                    // Rollback to the old value, on this node alone
+                    instanceList.Add(Context.Rollback.FileOps.SetAttributeOnRollback(Filename, XmlUtility.GetXPathToNode(node), AttributeName, attribute.Value));
                     // Set the new value
                     attribute.SetValue(AttributeValue);
                 }
                 else
                 {
                     // New attribute we need to set up rollback to remove the attribute
-                    instanceList.Add(Context.Rollback.FileOps.DelAttributeOnRollback(Filename, XPath, AttributeName));
+                    instanceList.Add(Context.Rollback.FileOps.DelAttributeOnRollback(Filename, XmlUtility.GetXPathToNode(node), AttributeName));
                     node.Add(new XAttribute(AttributeName, AttributeValue));
                 }
 
@@ -357,8 +360,8 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 // Check existence of the attribute
                 if (attribute != null)
                 {
-                    // Rollback to the old value
-                    instanceList.Add(Context.Rollback.FileOps.SetAttributeOnRollback(Filename, XPath, AttributeName, attribute.Value));
+                    // Rollback to the old value, on this node alone
+                    instanceList.Add(Context.Rollback.FileOps.SetAttributeOnRollback(Filename, XmlUtility.GetXPathToNode(node), AttributeName, attribute.Value));
                     // Remove the attribute
                     attribute.Remove();
                 }

@@ -90,7 +90,8 @@ namespace Fendelor.InstallManager.InstallTool.Utility
             AuthorizationRuleCollection accessRules = File.GetAccessControl(filename).GetAccessRules(true, false, typeof(NTAccount));
             foreach (FileSystemAccessRule accessRule in accessRules)
             {
-                if (accessRule.AccessControlType == accessControlType && (accessRule.FileSystemRights & rights) == rights)
+                if (accessRule.AccessControlType == accessControlType && (accessRule.FileSystemRights & rights) == rights
+                    && string.Equals(accessRule.IdentityReference.Value, account, StringComparison.OrdinalIgnoreCase))
                 {
                     return true;
                 }

@@ -334,15 +334,14 @@ namespace Fendelor.InstallManager.InstallTool.Utility
 		}
 
 		/// <summary>
-		/// True if any single allow or deny rule holds every requested bit, for any account; the
-		/// account argument is not compared.
+		/// True if a single allow or deny rule of the account holds every requested bit.
 		/// </summary>
 		public static bool AreRightsSet(RegistryKey key, string account, RegistryRights rights, AccessControlType accessControlType)
 		{
 			AuthorizationRuleCollection acl = key.GetAccessControl().GetAccessRules(true, false, typeof(NTAccount));
 			foreach (RegistryAccessRule rule in acl)
 			{
-				if (rule.AccessControlType == accessControlType)
+				if (rule.AccessControlType == accessControlType && string.Equals(rule.IdentityReference.Value, account, StringComparison.OrdinalIgnoreCase))
 				{
 					if ((rule.RegistryRights & rights) == rights)
 					{

@@ -1,4 +1,6 @@
+using System.Linq;
 using System.Xml;
+using System.Xml.Linq;
 
 namespace Fendelor.InstallManager.InstallTool.Utility
 {
@@ -44,6 +46,21 @@ namespace Fendelor.InstallManager.InstallTool.Utility
                     break;
             }
             return GetXPathToNode(node.ParentNode) + "/" + step + "[" + position + "]";
+        }
+
+        /// <summary>
+        /// The same positional path for an element of an XDocument.
+        /// </summary>
+        public static string GetXPathToNode(XElement element)
+        {
+            if (element == null)
+            {
+                return string.Empty;
+            }
+
+            bool named = element.Name.NamespaceName.Length == 0;
+            int position = (named ? element.ElementsBeforeSelf(element.Name) : element.ElementsBeforeSelf()).Count() + 1;
+            return GetXPathToNode(element.Parent) + "/" + (named ? element.Name.LocalName : "*") + "[" + position + "]";
         }
     }
 }
