@@ -64,7 +64,7 @@ Public Class Code
       If Err.Source <> "" Then GoTo Err0
     End If
     
-    If createCopy And Not Me.Status = "New" And Not Me.Status = "Deleted" Then
+    If createCopy And Not Me.Status = "New" And Not Me.Status = "Deleted" And Not Me.Status = "Added" Then
       ' Debug logging
       WriteDebugLog(False, "<font color=#0074B4>Adding CVE Code " & Label & " </font>", "")
       tmpSQL = "spPDK_AddCVE @Bulletin_ID='" & Replace(BulletinID, "'", "''") & "', @BulletinCode_ID=" & CodeID
@@ -115,6 +115,7 @@ Err0:
     rs = SQLCommand(session, "spPDK_GetCodes NULL, NULL, '" & Replace(label, "'", "''") & "', 'Like BulletinCode_Label'")
     If Err.Source <> "" Then GoTo Err0
     If Not rs Is Nothing Then
+      mvarCodeID = RSRead(rs, "BulletinCode_ID", 3)
       mvarLabel = RSRead(rs, "BulletinCode_Label", 1)
       mvarDesc = RSRead(rs, "BulletinCode_Desc", 1)
       mvarTypeID = RSRead(rs, "BulletinCodeType_ID", 3)

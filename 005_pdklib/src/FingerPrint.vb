@@ -146,11 +146,12 @@ Err_Handler:
 
             ' For "<x><contents>abc</contents>": start is 4 + 10 = 14 and finish is 17, so Mid
             ' takes the 3 characters "abc".
-            Dim f_Start As Short = InStr(1, Definition, "<contents>", vbTextCompare) + Len("<contents>")
-            Dim f_Finish As Short = InStr(1, Definition, "</contents>", vbTextCompare)
+            Dim f_Start As Integer = InStr(1, Definition, "<contents>", vbTextCompare) + Len("<contents>")
+            Dim f_Finish As Integer = InStr(1, Definition, "</contents>", vbTextCompare)
             Dim f_tmpContents As String = Mid(Definition, f_Start, f_Finish - f_Start)
             Dim f_Encoded As String = Helpers.EncodeScript(f_tmpContents)
-            EncodeContents = Replace(Definition, "<contents>" & f_tmpContents & "</contents>", "<contents>" & f_Encoded & "</contents>")
+            ' The block between the tags is replaced where it was found, whatever the tags' case.
+            EncodeContents = Left(Definition, f_Start - 1) & f_Encoded & Mid(Definition, f_Finish)
         End If
 
     End Function

@@ -472,8 +472,12 @@ L0:
 
     Public Function GetStatusID(ByRef session As Session, ByRef selection As Object) As Integer
         Dim rst As Recordset
+        Dim cmd As New ADODB.Command
         GetStatusID = 0
-        rst = SQLCommand(session, "spPDK_GetStates @Name='" + selection + "', @SearchField='ReportState_Name'")
+        cmd.CommandText = "spPDK_GetStates"
+        AddTextParam(cmd, "@Name", selection)
+        AddTextParam(cmd, "@SearchField", "ReportState_Name")
+        rst = SQLCommandParam(session, cmd)
         If Not rst Is Nothing Then
             If Not rst.EOF Then
                 GetStatusID = RSRead(rst, "ReportState_ID", 3)
@@ -504,8 +508,8 @@ L0:
                 If Not IsPLHost Then
                     'If a vendor is not found in the PLUS vendor list, add it to the vendor table as a user entry
                     Call SQLCommand(session, "spPDK_UpdateVendors @VendorName='" & Replace(Trim(selection), "'", "''") & "', @Type=" & Str(GetVendorType(session)) & ", @mode='insert'")
-                    'Query it again to get the ID of the vendor
-                    GetVendorID = GetVendorID(session, selection)
+                    'Query it again to get the ID of the vendor, once the insert has made its row
+                    If VendorNameExists(session, selection) Then GetVendorID = GetVendorID(session, selection)
                 End If
             End If
         End If
@@ -559,8 +563,12 @@ L0:
 
     Public Function GetImpactID(ByRef session As Session, ByRef selection As Object) As Integer
         Dim rst As Recordset
+        Dim cmd As New ADODB.Command
         GetImpactID = 0
-        rst = SQLCommand(session, "spPDK_GetImpacts @ImpactName='" + selection + "', @SearchField='ReportImpact_Name'")
+        cmd.CommandText = "spPDK_GetImpacts"
+        AddTextParam(cmd, "@ImpactName", selection)
+        AddTextParam(cmd, "@SearchField", "ReportImpact_Name")
+        rst = SQLCommandParam(session, cmd)
         If Not rst Is Nothing Then
             If Not rst.EOF Then
                 GetImpactID = RSRead(rst, "ReportImpact_ID", 3)
@@ -1746,8 +1754,8 @@ errHandler:
     End Sub
 
     Public Function DecodeContents(ByRef Definition As String) As String
-        Dim ContentsTagStart As Short
-        Dim ContentsTagEnd As Short
+        Dim ContentsTagStart As Integer
+        Dim ContentsTagEnd As Integer
         Dim VulScript As String
         Dim DecodedScript As String
 
@@ -1762,10 +1770,9 @@ errHandler:
         ContentsTagEnd = InStr(1, Definition, "</contents>", CompareMethod.Text)
         VulScript = Mid(Definition, ContentsTagStart, ContentsTagEnd - ContentsTagStart)
 
-        ' Decode the VulScript and replace the CDATA with decoded script
+        ' Decode the VulScript and replace it where it was found, whatever the tags' case
         DecodedScript = DecodeScript(VulScript)
-        DecodeContents = Replace(Definition, "<contents>" & VulScript & "</contents>", _
-              "<contents>" & DecodedScript & "</contents>")
+        DecodeContents = Left(Definition, ContentsTagStart - 1) & DecodedScript & Mid(Definition, ContentsTagEnd)
     End Function
 
     Public Function RemapFingerPrintName(ByVal typeName As String) As String
@@ -1811,8 +1818,12 @@ L0:
         Dim prereqIDs As New List(Of Integer)
 
         For Each Vendor In session.colAccessList
-            rst = SQLCommand(session, "spPDK_FillPreReqList @Mode = '0', @Vendor = '" & Vendor & _
-            "', @SearchField = '" & FixString(searchString, Len(searchString)) & "'")
+            Dim cmd As New ADODB.Command
+            cmd.CommandText = "spPDK_FillPreReqList"
+            AddTextParam(cmd, "@Mode", "0")
+            AddTextParam(cmd, "@Vendor", Vendor)
+            AddTextParam(cmd, "@SearchField", searchString)
+            rst = SQLCommandParam(session, cmd)
             If Not rst Is Nothing Then
                 Do While Not rst.EOF
                     tmpe = New PreReqHeader()

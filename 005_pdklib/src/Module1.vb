@@ -254,10 +254,12 @@ Public Module Module1
             If session.conn.State = ADODB.ObjectStateEnum.adStateClosed Or session.conn.State = 16 Then
                 connc = "Provider=SQLOLEDB.1;UserId=" & session.strUserName & ";Password=" & session.strPass & ";Initial Catalog=PLUS;Data Source=" & GetSQLServerPath() & ";" + "Packet Size=4096;Trusted_Connection=False"
                 session.conn.Open(connc, "", "")
-                'if all else fails try our own built in username and password
+                'if all else fails try the sa password the host set in Opt.SAPassword
                 If session.conn.State = ADODB.ObjectStateEnum.adStateClosed Or session.conn.State = 16 Then
-                    connc = "Provider=SQLOLEDB.1;UserId=sa;Password=SA_PASSWORD_PLACEHOLDER;Initial Catalog=PLUS;Data Source=" & GetSQLServerPath() & ";" + "Packet Size=4096;Trusted_Connection=False"
-                    session.conn.Open(connc, "", "")
+                    If Opt.SAPassword <> "" Then
+                        connc = "Provider=SQLOLEDB.1;UserId=sa;Password=" & Opt.SAPassword & ";Initial Catalog=PLUS;Data Source=" & GetSQLServerPath() & ";" + "Packet Size=4096;Trusted_Connection=False"
+                        session.conn.Open(connc, "", "")
+                    End If
                     'and as a last attempt use windows permissions
                     If session.conn.State = ADODB.ObjectStateEnum.adStateClosed Or session.conn.State = 16 Then
                         connc = "Provider=SQLOLEDB.1;Integrated Security=SSPI;Initial Catalog=PLUS;Data Source=" & GetSQLServerPath() & ";" + "Packet Size=4096;Trusted_Connection=True"
@@ -388,6 +390,14 @@ L0:
     Public Function SQLCommand(ByRef session As Session, ByRef SQLCmd As String) As ADODB.Recordset
         Return SQLCommand(session, SQLCmd, False)
     End Function
+
+    ''' <summary>
+    ''' Appends a named input text parameter for SQLCommandParam.
+    ''' </summary>
+    Public Sub AddTextParam(ByRef Cmd As ADODB.Command, ByVal name As String, ByVal value As String)
+        Cmd.NamedParameters = True
+        Cmd.Parameters.Append(Cmd.CreateParameter(name, ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, Math.Max(Len(value), 1), value))
+    End Sub
 
     Public Function SQLCommandParam(ByRef session As Session, ByRef Cmd As ADODB.Command) As ADODB.Recordset
         SQLCommandParam = Nothing
@@ -993,10 +1003,11 @@ L0:
                     ' A trailing "(KB..." part from its last occurrence is kept and the middle of
                     ' the title is cut instead. For example, a 130-character title ending in
                     ' "(KB123456)" with id 255 keeps its first 107 characters, then adds
-                    ' "(KB123456)" and "-FF", for 120 in total.
+                    ' "(KB123456)" and "-FF", for 120 in total. A part too long to fit is cut like the
+                    ' rest of the title.
                     Dim beginKBPos As Integer = strReturn.LastIndexOf("(KB")
                     Dim trimCount As Integer = 0
-                    If (beginKBPos > -1) Then
+                    If (beginKBPos > -1) AndAlso strReturn.Length - beginKBPos + uniqueEnd.Length <= 120 Then
                         addBack = strReturn.Substring(beginKBPos)
                     End If
                     strLen = uniqueEnd.Length + addBack.Length

@@ -11,4 +11,6 @@ Public Structure Options
     Dim CmdTimeout As Integer
     Dim PLStorage As String
     Dim UseTrusted As Boolean
+    ' The sa password SQLConnect tries after the given logins; without one that attempt is skipped.
+    Dim SAPassword As String
 End Structure

@@ -44,7 +44,7 @@ Public Class Script
             WriteDebugLog(Dbg, DbgSubText, DbgText)
 
             Dbg = False
-            DbgSubText = "Script length: " & mvarScriptText.Length.ToString
+            DbgSubText = "Script length: " & Len(mvarScriptText).ToString
             DbgText = ""
             WriteDebugLog(Dbg, DbgSubText, DbgText)
 

@@ -368,9 +368,10 @@ Public Class Signature
         Exit Function
 
 ErrorHandler:
-        ' Only errors with a non-empty Source are turned into a session message. Err.Clear stops
-        ' the error from reaching the next check in the caller.
+        ' Only errors with a non-empty Source are turned into a session message and a failed save.
+        ' Err.Clear stops the error from reaching the next check in the caller.
         If Err.Source <> "" Then
+            Save = False
             ErrStr = "An error occurred attempting to save the report." + vbCrLf
             ErrStr = ErrStr & "Number: " & Err.Number & vbCrLf
             ErrStr = ErrStr & "Source: " & Err.Source & vbCrLf

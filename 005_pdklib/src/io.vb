@@ -35,8 +35,9 @@ Public Module io
             Dim tmpLogString As String
             Dim logfile As String
 
+            ' Created directly: CreateFolder logs its failures here, which would recurse.
             If Directory.Exists(Opt.LogDir) = False Then
-                CreateFolder(Opt.LogDir)
+                Directory.CreateDirectory(Opt.LogDir)
             End If
 
             logfile = AddSlash(Opt.LogDir) & LogType & ".html"
@@ -52,7 +53,7 @@ Public Module io
                 tmpLogString = "<br>" & "[" & strLogDate & " " & strLogTime & "]" _
                     & ":  " & strMsg
 
-                If Not FolderExists(Opt.LogDir) Then CreateFolder(Opt.LogDir)
+                If Not FolderExists(Opt.LogDir) Then Directory.CreateDirectory(Opt.LogDir)
                 objStreamWriter.WriteLine(tmpLogString)
 
             Catch ex As Exception
@@ -578,49 +579,50 @@ ERR_LABEL:
     ''' </summary>
     Public Function GetCRC32(ByVal sFileName As String) As Double
         Try
-            Dim FS As New FileStream(sFileName, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
-            ' As an Integer literal this is -1, all 32 bits set, which is the starting register
-            ' value.
-            Dim CRC32Result As Integer = &HFFFFFFFF
-            Dim Buffer(4096) As Byte
-            Dim ReadSize As Integer = 4096
-            Dim Count As Integer = FS.Read(Buffer, 0, ReadSize)
-            Dim CRC32Table(256) As Integer
-            Dim DWPolynomial As Integer = &HEDB88320
-            Dim DWCRC As Integer
-            Dim i, j, n As Integer
+            Using FS As New FileStream(sFileName, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
+                ' As an Integer literal this is -1, all 32 bits set, which is the starting register
+                ' value.
+                Dim CRC32Result As Integer = &HFFFFFFFF
+                Dim Buffer(4096) As Byte
+                Dim ReadSize As Integer = 4096
+                Dim Count As Integer = FS.Read(Buffer, 0, ReadSize)
+                Dim CRC32Table(256) As Integer
+                Dim DWPolynomial As Integer = &HEDB88320
+                Dim DWCRC As Integer
+                Dim i, j, n As Integer
 
-            ' Create CRC32 Table
-            For i = 0 To 255
-                DWCRC = i
-                For j = 8 To 1 Step -1
-                    If (DWCRC And 1) Then
-                        ' Emulates an unsigned right shift on a signed Integer. Clearing bit 0
-                        ' makes "\ 2" exact, and the mask drops the copied sign bit. Example:
-                        ' &H80000000 \ 2 = &HC0000000, And &H7FFFFFFF = &H40000000.
-                        DWCRC = ((DWCRC And &HFFFFFFFE) \ 2) And &H7FFFFFFF
-                        DWCRC = DWCRC Xor DWPolynomial
-                    Else
-                        DWCRC = ((DWCRC And &HFFFFFFFE) \ 2) And &H7FFFFFFF
-                    End If
-                Next j
-                CRC32Table(i) = DWCRC
-            Next i
-
-            ' Calculating CRC32 Hash
-            Do While (Count > 0)
-                For i = 0 To Count - 1
-                    n = (CRC32Result And &HFF) Xor Buffer(i)
-                    ' Same trick for 8 bits. Clearing the low byte makes "\ &H100" exact, and
-                    ' &HFFFFFF clears the sign-extended top byte.
-                    CRC32Result = ((CRC32Result And &HFFFFFF00) \ &H100) And &HFFFFFF   ' shift 8 bits
-                    CRC32Result = CRC32Result Xor CRC32Table(n)
+                ' Create CRC32 Table
+                For i = 0 To 255
+                    DWCRC = i
+                    For j = 8 To 1 Step -1
+                        If (DWCRC And 1) Then
+                            ' Emulates an unsigned right shift on a signed Integer. Clearing bit 0
+                            ' makes "\ 2" exact, and the mask drops the copied sign bit. Example:
+                            ' &H80000000 \ 2 = &HC0000000, And &H7FFFFFFF = &H40000000.
+                            DWCRC = ((DWCRC And &HFFFFFFFE) \ 2) And &H7FFFFFFF
+                            DWCRC = DWCRC Xor DWPolynomial
+                        Else
+                            DWCRC = ((DWCRC And &HFFFFFFFE) \ 2) And &H7FFFFFFF
+                        End If
+                    Next j
+                    CRC32Table(i) = DWCRC
                 Next i
-                Count = FS.Read(Buffer, 0, ReadSize)
-            Loop
-            ' Final inversion of all bits. The signed result goes into a Double, so it can be
-            ' negative.
-            Return Not (CRC32Result)
+
+                ' Calculating CRC32 Hash
+                Do While (Count > 0)
+                    For i = 0 To Count - 1
+                        n = (CRC32Result And &HFF) Xor Buffer(i)
+                        ' Same trick for 8 bits. Clearing the low byte makes "\ &H100" exact, and
+                        ' &HFFFFFF clears the sign-extended top byte.
+                        CRC32Result = ((CRC32Result And &HFFFFFF00) \ &H100) And &HFFFFFF   ' shift 8 bits
+                        CRC32Result = CRC32Result Xor CRC32Table(n)
+                    Next i
+                    Count = FS.Read(Buffer, 0, ReadSize)
+                Loop
+                ' Final inversion of all bits. The signed result goes into a Double, so it can be
+                ' negative.
+                Return Not (CRC32Result)
+            End Using
         Catch Ex As Exception
             Return 0
         End Try

@@ -940,6 +940,9 @@ HandleError:
                     'BEGIN DEBUG LOAD CODE
                     index = index + 1
                     'END DEBUG LOAD CODE
+                Else
+                    ' A package an earlier report of this bulletin loaded is linked to this one too.
+                    Report.Packages.Add(Packages(PackageID))
                 End If
                 RS.MoveNext()
             Loop

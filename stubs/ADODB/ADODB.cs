@@ -1,7 +1,8 @@
 // Stand-in for ADO (the COM library ADODB), which cannot be had here: only the Connection, Command
-// and Recordset members pdklib uses, over System.Data.SqlClient. The SQLOLEDB and ODBC
-// connection strings pdklib builds are turned into SqlClient ones. As in ADO, a command that
-// returns no rows still gives a (closed) Recordset, field names ignore case and NULL reads as DBNull.
+// (with input text parameters) and Recordset members pdklib uses, over System.Data.SqlClient. The
+// SQLOLEDB and ODBC connection strings pdklib builds are turned into SqlClient ones. As in ADO, a
+// command that returns no rows still gives a (closed) Recordset, field names ignore case and NULL
+// reads as DBNull.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -25,6 +26,33 @@ namespace ADODB
     {
         adCmdText = 1,
         adCmdStoredProc = 4
+    }
+
+    public enum DataTypeEnum
+    {
+        adVarChar = 200
+    }
+
+    public enum ParameterDirectionEnum
+    {
+        adParamInput = 1
+    }
+
+    public class Parameter
+    {
+        public string Name { get; set; }
+        public DataTypeEnum Type { get; set; }
+        public ParameterDirectionEnum Direction { get; set; }
+        public int Size { get; set; }
+        public object Value { get; set; }
+    }
+
+    public class Parameters : List<Parameter>
+    {
+        public new void Append(Parameter parameter)
+        {
+            Add(parameter);
+        }
     }
 
     public class Connection
@@ -118,11 +146,19 @@ namespace ADODB
         public CommandTypeEnum CommandType { get; set; }
         public int CommandTimeout { get; set; }
         public Connection ActiveConnection { get; set; }
+        public bool NamedParameters { get; set; }
+        public Parameters Parameters { get; private set; }
 
         public Command()
         {
             CommandType = CommandTypeEnum.adCmdText;
             CommandTimeout = 30;
+            Parameters = new Parameters();
+        }
+
+        public Parameter CreateParameter(string name, DataTypeEnum type, ParameterDirectionEnum direction, int size, object value)
+        {
+            return new Parameter { Name = name, Type = type, Direction = direction, Size = size, Value = value };
         }
 
         /// <summary>
@@ -134,6 +170,9 @@ namespace ADODB
             {
                 command.CommandType = CommandType == CommandTypeEnum.adCmdStoredProc ? System.Data.CommandType.StoredProcedure : System.Data.CommandType.Text;
                 command.CommandTimeout = CommandTimeout;
+                // Input text parameters, bound by name as SqlClient does for every procedure.
+                foreach (Parameter parameter in Parameters)
+                    command.Parameters.Add(parameter.Name, SqlDbType.VarChar, parameter.Size).Value = parameter.Value ?? DBNull.Value;
                 using (SqlDataReader reader = command.ExecuteReader())
                 {
                     do

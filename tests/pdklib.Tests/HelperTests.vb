@@ -27,6 +27,11 @@ Public Class HelperTests
         Assert.Equal("ab cdefghi", FixFilename("a:b/ c\d*e?f""g<h>i"))
         Assert.Equal(EncodeText("ünïcode <script>"), Helpers.EncodeScript("ünïcode <script>"))
         Assert.Equal("ünïcode <script>", Helpers.DecodeScript(Helpers.EncodeScript("ünïcode <script>")))
+        ' Contents tags in any case, and definitions past 32767 characters, are decoded.
+        Dim script As String = New String("x"c, 40000)
+        Assert.Equal("<R><CONTENTS>" & script & "</CONTENTS></R>", Helpers.DecodeContents("<R><CONTENTS>" & Helpers.EncodeScript(script) & "</CONTENTS></R>"))
+        ' A duplicate's long title keeps a "(KB" part only where it fits in the 120 characters.
+        Assert.Equal(New String("a"c, 5) & "(KB1" & New String("b"c, 108) & "-FF", FixFilename(New String("a"c, 5) & "(KB1" & New String("b"c, 150), "255", True))
     End Sub
 
     Private Shared Function EncodeText(text As String) As String
@@ -38,6 +43,8 @@ Public Class HelperTests
         Dim file As String = WriteFile("check.txt", "123456789")
         Assert.Equal(CDbl(&HCBF43926), GetFileCRC(file))
         Assert.Equal(CDbl(&HCBF43926), io.GetCRC32(file))
+        ' The file is released once its CRC is read.
+        System.IO.File.WriteAllText(file, "changed")
         Assert.Equal(0.0, GetFileCRC(Path.Combine(folder, "missing.txt")))
     End Sub
 
@@ -98,6 +105,16 @@ Public Class HelperTests
         End Try
         Dim text As String = System.IO.File.ReadAllText(Path.Combine(folder, "logs", "Import.html"))
         Assert.Matches("^<br>\[\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2}\]:  <b>hello</b>", text)
+
+        ' A log folder that cannot be made leaves the entry unwritten.
+        Opt.Logging = 1
+        Opt.LogDir = Path.Combine(WriteFile("plain.txt", ""), "logs")
+        Try
+            WriteDebugLog(False, "lost", "Import")
+        Finally
+            Opt.Logging = 0
+        End Try
+        Assert.False(Directory.Exists(Opt.LogDir))
     End Sub
 
     <Fact>
