@@ -108,7 +108,7 @@ namespace Windows.Services.Iis.Metabase
 		/// <summary>Reads a data item from the metabase.</summary>
 		/// <param name="metabaseDataId">Specifies the ID of the metadata to be read.</param>
 		/// <param name="metabaseDataPath">Specifies the path to the metabase target object containing the data item.</param>
-		/// <returns>Returns metabase data in the form of a string, uint (converted to int), byte array, or an array of strings.</returns>
+		/// <returns>Returns metabase data in the form of a string, uint (converted to int), byte array, or an array of strings; null when the path or value does not exist.</returns>
 		public Object GetMetabaseData(uint metabaseDataId, string metabaseDataPath) 
 		{
 			// setup and define the metadata structure.
@@ -177,6 +177,12 @@ namespace Windows.Services.Iis.Metabase
 
 							// reacquire the data in the metabase.
 							adminBaseInterface.GetData(mdHandle, metabaseDataPath, ref record, out requiredLen);
+						}
+						// A path (0x80070003) or value (0x800CC801) that does not exist gives null;
+						// any other failure reaches the caller.
+						else if((uint)comEx.ErrorCode != 0x80070003 && (uint)comEx.ErrorCode != 0x800CC801)
+						{
+							throw;
 						}
 					}
 
