@@ -438,11 +438,11 @@ namespace Fendelor.Logging
 
             AppDomain domain = Thread.GetDomain();
 
-            // The directory part of the configured path is dropped and the AppDomain friendly name
-            // goes before the extension. For example, "logs\app.log" in domain "MyApp.exe" becomes
-            // "app_MyApp.exe.log", which resolves against the current directory.
-            friendlyName = Path.GetFileNameWithoutExtension(logFileName) +
-                                 "_" + domain.FriendlyName + Path.GetExtension(logFileName);
+            // The AppDomain friendly name goes before the extension, in the configured folder. For
+            // example, "logs\app.log" in domain "MyApp.exe" becomes "logs\app_MyApp.exe.log"; a
+            // relative folder resolves against the current directory.
+            friendlyName = Path.Combine(Path.GetDirectoryName(logFileName) ?? string.Empty, Path.GetFileNameWithoutExtension(logFileName) +
+                                 "_" + domain.FriendlyName + Path.GetExtension(logFileName));
 
             return friendlyName;
         }

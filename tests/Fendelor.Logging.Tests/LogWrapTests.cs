@@ -9,7 +9,8 @@ namespace Fendelor.Logging.Tests
     {
         static string LogText()
         {
-            string path = Path.Combine(Directory.GetCurrentDirectory(), "LoggingTests_" + AppDomain.CurrentDomain.FriendlyName + ".log");
+            // The configured "logs/LoggingTests.log" keeps its folder.
+            string path = Path.Combine(Directory.GetCurrentDirectory(), "logs", "LoggingTests_" + AppDomain.CurrentDomain.FriendlyName + ".log");
             return File.Exists(path) ? File.ReadAllText(path) : "";
         }
 
