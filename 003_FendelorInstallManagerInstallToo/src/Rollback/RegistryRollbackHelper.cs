@@ -73,16 +73,17 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
             return result;
         }
 
-        public RollbackInstance SetRegistryValueOnRollback(HiveType hive, string subkey, string valueName, object value)
+        public RollbackInstance SetRegistryValueOnRollback(HiveType hive, string subkey, RegistryKey key, string valueName)
         {
             RollbackInstance result = new RollbackInstance();
 
             if (CanWrite)
             {
-                // The value kind is taken from the runtime type of value.
-                RegistryValueKind kind = RegistryUtility.ObjectToValueKind(value);
+                // The value is read as the open key stores it, unexpanded and with its own kind, so
+                // an expandable string is restored as one.
+                object value = key.GetValue(valueName, null, RegistryValueOptions.DoNotExpandEnvironmentNames);
 
-                result.Add(SetRegistryValueOnRollback(hive, subkey, valueName, value, kind));
+                result.Add(SetRegistryValueOnRollback(hive, subkey, valueName, value, key.GetValueKind(valueName)));
             }
 
             return result;
@@ -213,10 +214,7 @@ namespace Fendelor.InstallManager.InstallTool.Rollback
 
                     foreach (string valueName in key.GetValueNames())
                     {
-                        // Read unexpanded with its own kind, so an expandable string comes back as one.
-                        object value = key.GetValue(valueName, null, RegistryValueOptions.DoNotExpandEnvironmentNames);
-
-                        result.Add(SetRegistryValueOnRollback(hive, subkey, valueName, value, key.GetValueKind(valueName)));
+                        result.Add(SetRegistryValueOnRollback(hive, subkey, key, valueName));
                     }
 
                     // The order is children, values, security, then create. After reversal the key

@@ -188,8 +188,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 hkey = hkey.OpenSubKey(subkey, true);
                 if (hkey != null)
                 {
-                    object val = hkey.GetValue(name, null, RegistryValueOptions.DoNotExpandEnvironmentNames);
-                    RollbackInstance subRb = Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, name, val, hkey.GetValueKind(name));
+                    RollbackInstance subRb = Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, hkey, name);
 
                     hkey.DeleteValue(name, false);
                     subRb.Commit();
@@ -212,9 +211,9 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
         {
             string fullyqualifiedname = string.Format(@"{0}\{1}", GetHiveName(hive), subkey);
 
-            // Get value for rollback, unexpanded and with its kind
+            // Get value for rollback; the key is kept open so rollback reads it as stored
             RegistryKey origKey = (hive == HiveType.CurrentUser ? Registry.CurrentUser : Registry.LocalMachine).OpenSubKey(subkey);
-            object orig = origKey == null ? null : origKey.GetValue(name, null, RegistryValueOptions.DoNotExpandEnvironmentNames);
+            object orig = origKey == null ? null : origKey.GetValue(name);
             
             // Do rollback
             RollbackInstance subrb = new RollbackInstance();
@@ -229,7 +228,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             }
             else
             {
-                subrb.Add(Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, name, orig, origKey.GetValueKind(name)));
+                subrb.Add(Context.Rollback.RegistryOps.SetRegistryValueOnRollback(hive, subkey, origKey, name));
             }
             if (origKey != null)
             {

@@ -248,18 +248,6 @@ namespace Fendelor.InstallManager.InstallTool.Utility
 		}
 
 		/// <summary>
-		/// The kind that holds a value of the object's type; String for any other type.
-		/// </summary>
-		public static RegistryValueKind ObjectToValueKind(object value)
-		{
-			if (value is byte[]) return RegistryValueKind.Binary;
-			if (value is string[]) return RegistryValueKind.MultiString;
-			if (value is int) return RegistryValueKind.DWord;
-			if (value is long) return RegistryValueKind.QWord;
-			return RegistryValueKind.String;
-		}
-
-		/// <summary>
 		/// Script text for registry data: binary as hex digits, a multi-string as its strings
 		/// joined by commas, anything else as its text. DataToValue reads it back.
 		/// </summary>
