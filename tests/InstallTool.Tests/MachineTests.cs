@@ -133,6 +133,15 @@ namespace InstallTool.Tests
             Assert.False(Running(one));
             Assert.True(Running(named));
 
+            // A killed pid that its parent has not reaped yet counts as stopped.
+            runner.Run("<section name='install'>\n<process action='start' command='/bin/sh' arguments='-c \"sleep 30 &amp; echo $! > orphan.pid; exec sleep 30\"' asynch='true' varout='parent'/>\n</section>");
+            string orphanFile = runner.PathOf("orphan.pid"), parent = runner.Var("parent.pid");
+            System.Threading.SpinWait.SpinUntil(() => File.Exists(orphanFile) && File.ReadAllText(orphanFile).Trim() != "", 5000);
+            int orphan = int.Parse(File.ReadAllText(orphanFile));
+            runner.Run("<section name='install'>\n<process action='stop' pid='" + orphan + "'/>\n<process action='stop' pid='" + parent + "'/>\n</section>");
+            Assert.False(Running(orphan));
+            Assert.False(Running(int.Parse(parent)));
+
             runner.Run("<section name='install'>\n<process action='stop' command='itsleeper'/>\n</section>");
             Assert.False(Running(named));
 

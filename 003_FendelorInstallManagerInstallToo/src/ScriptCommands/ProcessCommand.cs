@@ -255,7 +255,7 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 
         /// <summary>
         /// Stops processes by pid when one is given, otherwise by process name equal to Command;
-        /// afterwards it fails if the pid, or any process with that name, remains.
+        /// by name, it afterwards fails if any process with that name remains.
         /// </summary>
         protected void StopProcess()
         {
@@ -309,9 +309,9 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 }
             }
 
-            // The check covers the given pid, or else every process named Command; with
-            // ContinueOnError it is logged.
-            procs = PID != -1 ? Array.FindAll(procs, p => !p.HasExited) : Process.GetProcessesByName(Command);
+            // Without a pid, every process named Command must be gone; a given pid that could not
+            // be killed has already been reported above. With ContinueOnError it is logged.
+            procs = PID != -1 ? new Process[0] : Process.GetProcessesByName(Command);
             if (procs.Length > 0)
             {
                 string message = String.Format("Not all processes of pattern {0} could be killed.", Command);
