@@ -309,9 +309,14 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 }
             }
 
-            // Without a pid, every process named Command must be gone; a given pid that could not
-            // be killed has already been reported above. With ContinueOnError it is logged.
-            procs = PID != -1 ? new Process[0] : Process.GetProcessesByName(Command);
+            // A given pid that could not be killed has already been reported above.
+            if (PID != -1)
+            {
+                return;
+            }
+
+            // Every process named Command must be gone; with ContinueOnError it is logged.
+            procs = Process.GetProcessesByName(Command);
             if (procs.Length > 0)
             {
                 string message = String.Format("Not all processes of pattern {0} could be killed.", Command);
