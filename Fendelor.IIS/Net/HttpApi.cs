@@ -83,7 +83,7 @@ namespace Fendelor.Net
 		/// of an IPv4 socket address. The 8-byte sin_addr spans both the 4-byte address and the
 		/// first 4 zero bytes that follow it.
 		/// </summary>
-		[System.Runtime.InteropServices.StructLayoutAttribute(System.Runtime.InteropServices.LayoutKind.Sequential, Pack = 1)]
+		[StructLayout(LayoutKind.Sequential, Pack = 1)]
 		public class SOCKADDR
 		{
 			public short sin_family;

@@ -232,11 +232,11 @@ namespace Fendelor.Configuration.IIS.Managers
 					ConfigurationElementCollection collection = section.GetCollection();
 					collection["errorMode"] = 1;
 
-					var existingErrors = collection.Select(error => new { error = error, code = error.GetAttributeValue("statusCode").ToString() }).Select(b => new { arrorConfig = b, subCode = b.error.GetAttributeValue("subStatusCode").ToString() });
+					var existingErrors = collection.Select(error => new { error = error, code = error.GetAttributeValue("statusCode").ToString() }).Select(b => new { errorEntry = b, subCode = b.error.GetAttributeValue("subStatusCode").ToString() });
 					// Status and sub-status are compared as strings, so an existing entry matches
 					// only when both codes are equal. For example 404 with sub-status 2 does not
 					// match a 404 entry with sub-status 0.
-					var current = existingErrors.Where(b => b.arrorConfig.code == errorPage.StatusCode.ToString() && b.subCode == errorPage.SubStatusCode.ToString()).Select(b => b.arrorConfig.error);
+					var current = existingErrors.Where(b => b.errorEntry.code == errorPage.StatusCode.ToString() && b.subCode == errorPage.SubStatusCode.ToString()).Select(b => b.errorEntry.error);
 
 					ConfigurationElement errorConfig = null;
 
@@ -343,18 +343,18 @@ namespace Fendelor.Configuration.IIS.Managers
 				string configPath = getConfigPath(parent, content);
 
 				Microsoft.Web.Administration.Configuration config = serverManager.GetApplicationHostConfiguration();
-				ConfigurationSection section = config.GetSection("system.webServer/security/authentication/anonymousAuthentication", configPath);
+				ConfigurationSection anonymousSection = config.GetSection("system.webServer/security/authentication/anonymousAuthentication", configPath);
 				// All three authentication modes are written on every call, so any mode that
 				// content leaves off is turned off at this path.
-				section["enabled"] = content.AnonymousAuth;
-				section["userName"] = content.AnonymousAuthUserName;
-				section["password"] = content.AnonymousAuthPassword;
+				anonymousSection["enabled"] = content.AnonymousAuth;
+				anonymousSection["userName"] = content.AnonymousAuthUserName;
+				anonymousSection["password"] = content.AnonymousAuthPassword;
 
-				ConfigurationSection section2 = config.GetSection("system.webServer/security/authentication/basicAuthentication", configPath);
-				section2["enabled"] = content.BasicAuth;
+				ConfigurationSection basicSection = config.GetSection("system.webServer/security/authentication/basicAuthentication", configPath);
+				basicSection["enabled"] = content.BasicAuth;
 
-				ConfigurationSection section3 = config.GetSection("system.webServer/security/authentication/windowsAuthentication", configPath);
-				section3["enabled"] = content.WindowsAuth;
+				ConfigurationSection windowsSection = config.GetSection("system.webServer/security/authentication/windowsAuthentication", configPath);
+				windowsSection["enabled"] = content.WindowsAuth;
 
 				serverManager.CommitChanges();
 			}

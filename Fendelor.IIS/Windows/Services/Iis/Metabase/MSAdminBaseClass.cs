@@ -108,7 +108,7 @@ namespace Windows.Services.Iis.Metabase
 		/// <summary>Reads a data item from the metabase.</summary>
 		/// <param name="metabaseDataId">Specifies the ID of the metadata to be read.</param>
 		/// <param name="metabaseDataPath">Specifies the path to the metabase target object containing the data item.</param>
-		/// <returns>Returns metabase data in the form of a string, uint (converted to int), byte array, or an array of strings; null when the path or value does not exist.</returns>
+		/// <returns>Returns metabase data in the form of a string, uint, byte array, or an array of strings; null when the path or value does not exist.</returns>
 		public Object GetMetabaseData(uint metabaseDataId, string metabaseDataPath) 
 		{
 			// setup and define the metadata structure.
@@ -141,7 +141,7 @@ namespace Windows.Services.Iis.Metabase
 				IntPtr mdMasterHandle = new IntPtr(0);
 
 				// open the target metadata object/key.
-				adminBaseInterface.OpenKey(mdMasterHandle, "/LM", (uint)(METADATA_PERMISSION_READ), 20, out mdHandle);
+				adminBaseInterface.OpenKey(mdMasterHandle, "/LM", METADATA_PERMISSION_READ, 20, out mdHandle);
 
 				// if the handle doesn't test okay, fail.
 				if(mdHandle == IntPtr.Zero)
@@ -195,25 +195,21 @@ namespace Windows.Services.Iis.Metabase
 						case (uint)METADATA_TYPES.BINARY_METADATA:
 						{
 							byte[] data = new byte[record.dwMDDataLen];
-							Marshal.Copy(record.pbMDData, data, 0, (int)data.Length);
+							Marshal.Copy(record.pbMDData, data, 0, data.Length);
 							retData = data;				
 						}
 							break;
 					case (uint)METADATA_TYPES.STRING_METADATA:
 						{
 							// Reads a NUL-terminated UTF-16 string from the buffer.
-							string data = Marshal.PtrToStringUni(record.pbMDData);
-							retData = data;
+							retData = Marshal.PtrToStringUni(record.pbMDData);
 						}
 							break;
 
 						// DWORD
 						case (uint)METADATA_TYPES.DWORD_METADATA:
 						{
-							// The value is returned boxed as uint, even though the documentation
-							// above says int.
-							uint data = (uint)(int)(Marshal.ReadInt32(record.pbMDData));
-							retData = data;
+							retData = (uint)Marshal.ReadInt32(record.pbMDData);
 						}
 							break;
 
@@ -222,7 +218,7 @@ namespace Windows.Services.Iis.Metabase
 
 						{
 							byte[] data = new byte[record.dwMDDataLen];
-							Marshal.Copy(record.pbMDData, data, 0, (int)data.Length);
+							Marshal.Copy(record.pbMDData, data, 0, data.Length);
 							// The last 4 bytes are the two UTF-16 NULs that end the list. For
 							// example, "a\0b\0\0" is 10 bytes, which trims to 6 bytes, "a\0b", and
 							// splits into {"a","b"}.
