@@ -273,7 +273,7 @@ namespace Windows.Services.Iis.Metabase
 					IntPtr currentRootHandle = new IntPtr(0);
 
 					// Get the root handle
-					adminBaseInterface.OpenKey(currentRootHandle, "/LM", (uint)(METADATA_PERMISSION_READ | METADATA_PERMISSION_WRITE), 20, out metadataHandle);
+					adminBaseInterface.OpenKey(currentRootHandle, "/LM", METADATA_PERMISSION_READ | METADATA_PERMISSION_WRITE, 20, out metadataHandle);
 
 					if(metadataHandle == IntPtr.Zero)
 						throw new ExternalException("Error occured opening IIS Metabase!");
