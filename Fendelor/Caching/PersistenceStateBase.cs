@@ -6,13 +6,13 @@ using System.Xml.Linq;
 namespace Fendelor.Caching
 {
     /// <summary>
-    /// Keeps an "Items" XElement in the cache under the key PersistentStateKey + StateId.
+    /// Keeps an "Items" XElement in the cache under the key persistentStateKey + StateId.
     /// Subclasses add "Item" children, each keyed by id and parentId.
     /// </summary>
     public abstract class PersistenceStateBase
     {
         private XElement _persistenceXElement = null;
-        private string PersistentStateKey;
+        private string _persistentStateKey;
         private string _stateId;
         protected XElement PersistenceXElement
         {
@@ -43,13 +43,13 @@ namespace Fendelor.Caching
         /// Each instance made this way gets a new GUID, so its state is never shared with another
         /// instance.
         /// </summary>
-        public PersistenceStateBase(string PersistentStateKey) : this(PersistentStateKey, Guid.NewGuid().ToString())
+        public PersistenceStateBase(string persistentStateKey) : this(persistentStateKey, Guid.NewGuid().ToString())
         {
         }
         
         public PersistenceStateBase(string persistentStateKey, string stateId)
 	    {
-            PersistentStateKey = persistentStateKey;
+            _persistentStateKey = persistentStateKey;
 		    _stateId = stateId;
             // Called for its side effect: on a cache miss it stores an empty "Items" element.
             loadPersistenceState();
@@ -61,7 +61,7 @@ namespace Fendelor.Caching
             {
                 if (CacheManager.CacheProvider != null)
                 {
-                    string key = PersistentStateKey + StateId;
+                    string key = _persistentStateKey + StateId;
                     // The cached object is used by reference, so changes to it, such as
                     // pState.Add, become visible through the cache without calling Set again.
                     object existingValue = CacheManager.CacheProvider.Get(key);
@@ -88,7 +88,7 @@ namespace Fendelor.Caching
             if (CacheManager.CacheProvider != null)
             {
                 //save anew
-                string key = PersistentStateKey + StateId;
+                string key = _persistentStateKey + StateId;
                 object existingValue = CacheManager.CacheProvider.Get(key);
                 if (existingValue != null)
                 {

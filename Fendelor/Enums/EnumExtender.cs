@@ -42,7 +42,7 @@ namespace Fendelor.Enums
                 {
                     // With an exact-case string, Enum.IsDefined compares against constant names,
                     // so numeric text is false here as well.
-                    isDefined = Enum.IsDefined(enumType, (object)value);
+                    isDefined = Enum.IsDefined(enumType, value);
                 }
             }
             catch (Exception e)

@@ -14,8 +14,8 @@ namespace Fendelor.Extensions
         /// The group's Count is read through its explicit interface implementation name, which is
         /// non-public. That is why the lookup in GetGroupByManyCount passes BindingFlags.NonPublic.
         /// </summary>
-        private const string _grouableObjectCountPropertyName = "System.Collections.Generic.ICollection<TElement>.Count";
-        private const string _grouableObjectKeyPropertyName = "Key";
+        private const string _groupableObjectCountPropertyName = "System.Collections.Generic.ICollection<TElement>.Count";
+        private const string _groupableObjectKeyPropertyName = "Key";
 
         /// <summary>
         /// Converts the result of an IEnumerable object into a delimited string.
@@ -269,7 +269,7 @@ namespace Fendelor.Extensions
             if (groupableObject != null)
             {
                 Type type = groupableObject.GetType();
-                PropertyInfo property = type.GetProperty(_grouableObjectCountPropertyName,
+                PropertyInfo property = type.GetProperty(_groupableObjectCountPropertyName,
                                                          BindingFlags.Instance | BindingFlags.NonPublic);
                 // This returns 0 when the property cannot be found or read.
                 if (property != null && property.CanRead) count = (int) property.GetValue(groupableObject, null);
@@ -286,7 +286,7 @@ namespace Fendelor.Extensions
             if (groupableObject != null)
             {
                 Type type = groupableObject.GetType();
-                PropertyInfo property = type.GetProperty(_grouableObjectKeyPropertyName);
+                PropertyInfo property = type.GetProperty(_groupableObjectKeyPropertyName);
 
                 if (property != null && property.CanRead) key = property.GetValue(groupableObject, null);
                 property = null;

@@ -140,7 +140,7 @@ namespace Fendelor.Presentation
                     if (resultObject == null)
                     {
                         cacheHashtable = new Hashtable();
-                        resultObject = (Hashtable)cacheHashtable;
+                        resultObject = cacheHashtable;
                     }
                     else
                     {

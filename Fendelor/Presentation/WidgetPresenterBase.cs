@@ -39,7 +39,7 @@ namespace Fendelor.Presentation
 			{
 				TDataSourceType cache = GetCachedDataSource();
 
-				IList dataSource = (IList) cache;
+				IList dataSource = cache;
 
 				// When DataError is set, the loaded data is not bound and the view keeps its
 				// previous source.

@@ -26,9 +26,7 @@ namespace Fendelor.ResourceConfiguration
 
 		protected static IResourceProvider GetResourceProvider()
 		{
-			IResourceProvider provider = ResourceProviderManager.ResourceProvider;
-
-			return provider;
+			return ResourceProviderManager.ResourceProvider;
 		}
 
 		/// <summary>
