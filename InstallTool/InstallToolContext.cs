@@ -69,7 +69,7 @@ namespace Fendelor.InstallManager.InstallTool
         {
             // The exception is passed as an object so a null ex is logged without detail rather
             // than refused.
-            _logWrap.Log(message, (object)ex, severity, LogCategory.Functionality);
+            _logWrap.Log(message, ex, severity, LogCategory.Functionality);
         }
         /// <summary>
         /// Logs an information message 

@@ -146,33 +146,33 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
                 {
                     bool extract = false;
 
-                    string strFiled = Dirname.Replace('/', Path.DirectorySeparatorChar);
-                    string strFilef= e.FileName.Replace('/', Path.DirectorySeparatorChar);
+                    string archiveDir = Dirname.Replace('/', Path.DirectorySeparatorChar);
+                    string entryPath = e.FileName.Replace('/', Path.DirectorySeparatorChar);
                     // strResult is the entry path with every occurrence of the normalized Dirname
                     // removed, not just a leading prefix, so a Dirname that recurs deeper in the
                     // path is stripped there too.
-                    string strResult = strFilef.Replace(strFiled, "");
+                    string strResult = entryPath.Replace(archiveDir, "");
 
                     // These tests compare the normalized forms, so Dirname may be written with
                     // either slash.
-                    if (e.IsDirectory && Recursive && strFilef.StartsWith(strFiled))
+                    if (e.IsDirectory && Recursive && entryPath.StartsWith(archiveDir))
                     {
                         extract = true;
                     }
 
-                    if (e.IsDirectory && !Recursive && strFilef == strFiled)
+                    if (e.IsDirectory && !Recursive && entryPath == archiveDir)
                     {
                         extract = true;
                     }
 
-                    if (!e.IsDirectory && strFilef.StartsWith(strFiled))
+                    if (!e.IsDirectory && entryPath.StartsWith(archiveDir))
                     {
                         extract = true;
                     }
 
                     if (extract)
                     {
-                        strFilef = strFilef.Replace(strFiled, "");
+                        entryPath = entryPath.Replace(archiveDir, "");
                         if (e.IsDirectory)
                         {
                             // A bare separator is left when the entry is the Dirname folder itself,
@@ -450,8 +450,8 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
 
             // The record is made only after Move succeeds, so a failed move leaves no rename to
             // undo.
-            RollbackInstance RenameDir_ri = Context.Rollback.DirectoryOps.RenameDirectoryOnRollback(newName, Dirname);
-            RenameDir_ri.Commit();
+            RollbackInstance renameRollback = Context.Rollback.DirectoryOps.RenameDirectoryOnRollback(newName, Dirname);
+            renameRollback.Commit();
         }
 
         private void GetTempDirectory()
@@ -459,8 +459,8 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
             InstallUtility.ValidateParameter(VarOut, "varout", LineNumber);
             // Only the path is built. No directory is created, and GetRandomFileName gives a
             // different name on every call.
-            string gtd = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
-            SetVarOut(gtd);
+            string tempDirectory = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            SetVarOut(tempDirectory);
         }
 
         private AccessControlType AccessControlType

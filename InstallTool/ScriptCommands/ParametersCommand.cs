@@ -33,16 +33,16 @@ namespace Fendelor.InstallManager.InstallTool.ScriptCommands
         private string StripNameSpaces(string xml)
         {
             var returner = xml;
-            var rde1 = new Regex(@"<[^>]*((xmlns(:\w+)?)|(xsi(:\w+)?))\s*=\s*(""[^""]*"")[^>]*>");
-            var rde2 = new Regex(@"((xmlns(:\w+)?)|(xsi(:\w+)?))\s*=\s*(""[^""]*"")");
-            var match = rde1.Match(returner);
+            var namespacedTag = new Regex(@"<[^>]*((xmlns(:\w+)?)|(xsi(:\w+)?))\s*=\s*(""[^""]*"")[^>]*>");
+            var namespaceAttribute = new Regex(@"((xmlns(:\w+)?)|(xsi(:\w+)?))\s*=\s*(""[^""]*"")");
+            var match = namespacedTag.Match(returner);
 
             // Removes the xmlns and xsi attributes one tag at a time, so XPath queries can match
             // without namespace prefixes; each pass searches from the start again.
             while (match.Success)
             {
-                returner = returner.Replace(match.Value, rde2.Replace(match.Value, ""));
-                match = rde1.Match(returner);
+                returner = returner.Replace(match.Value, namespaceAttribute.Replace(match.Value, ""));
+                match = namespacedTag.Match(returner);
             }
 
             return returner;
