@@ -90,10 +90,10 @@ namespace Fendelor.Logging
             // The parse works only because every LogSeverity name is also a TraceEventType member
             // name; renaming or adding a severity without a matching TraceEventType member makes
             // Enum.Parse throw ArgumentException on every call.
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
 
             // Overloads without a priority use 2; the event id is always 0.
-            Logger.Write(title, category, 2, 0, l, msg, logSourceMap);
+            Logger.Write(title, category, 2, 0, eventType, msg, logSourceMap);
         }
 
         /// <param name="msg"></param>
@@ -103,9 +103,9 @@ namespace Fendelor.Logging
         public void Log(string msg, object context, LogSeverity severity, string category)
         {
             string title = FetchDetails(msg, context);
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
 
-            Logger.Write(title, category, 2, 0, l, msg, logSourceMap);
+            Logger.Write(title, category, 2, 0, eventType, msg, logSourceMap);
         }
 
         /// <param name="msg"></param>
@@ -115,9 +115,9 @@ namespace Fendelor.Logging
         public void Log(string msg, LogSeverity severity, string category, int priority)
         {
             string title = FetchDetails(msg, null);
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
 
-            Logger.Write(title, category, priority, 0, l, msg, logSourceMap);
+            Logger.Write(title, category, priority, 0, eventType, msg, logSourceMap);
         }
 
         /// <param name="msg"></param>
@@ -128,9 +128,9 @@ namespace Fendelor.Logging
         public void Log(string msg, object context, LogSeverity severity, string category, int priority)
         {
             string title = FetchDetails(msg, context);
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
 
-            Logger.Write(title, category, priority, 0, l, msg, logSourceMap);
+            Logger.Write(title, category, priority, 0, eventType, msg, logSourceMap);
         }
 
         /// <param name="source"></param>
@@ -144,8 +144,8 @@ namespace Fendelor.Logging
             Dictionary<string, object> src = new Dictionary<string, object>();
             src.Add(sourceProp, source);
 
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
-            Logger.Write(title, category, 2, 0, l, msg, src);
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            Logger.Write(title, category, 2, 0, eventType, msg, src);
         }
 
         /// <param name="source"></param>
@@ -160,8 +160,8 @@ namespace Fendelor.Logging
             Dictionary<string, object> src = new Dictionary<string, object>();
             src.Add(sourceProp, source);
 
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
-            Logger.Write(title, category, 2, 0, l, msg, src);
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            Logger.Write(title, category, 2, 0, eventType, msg, src);
         }
 
         /// <param name="source"></param>
@@ -176,8 +176,8 @@ namespace Fendelor.Logging
             Dictionary<string, object> src = new Dictionary<string, object>();
             src.Add(sourceProp, source);
 
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
-            Logger.Write(title, category, priority, 0, l, msg, src);
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            Logger.Write(title, category, priority, 0, eventType, msg, src);
         }
 
         /// <param name="source"></param>
@@ -193,8 +193,8 @@ namespace Fendelor.Logging
             Dictionary<string, object> src = new Dictionary<string, object>();
             src.Add(sourceProp, source);
 
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
-            Logger.Write(title, category, priority, 0, l, msg, src);
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            Logger.Write(title, category, priority, 0, eventType, msg, src);
         }
 
         /// <param name="msg"></param>
@@ -203,9 +203,9 @@ namespace Fendelor.Logging
         public static void Write(string msg, LogSeverity severity, string category)
         {
             string title = FetchDetails(msg, null);
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
 
-            Logger.Write(title, category, 2, 0, l, msg);
+            Logger.Write(title, category, 2, 0, eventType, msg);
         }
 
         /// <param name="msg"></param>
@@ -215,9 +215,9 @@ namespace Fendelor.Logging
         public static void Write(string msg, object context, LogSeverity severity, string category)
         {
             string title = FetchDetails(msg, context);
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
 
-            Logger.Write(title, category, 2, 0, l, msg);
+            Logger.Write(title, category, 2, 0, eventType, msg);
         }
 
         /// <param name="msg"></param>
@@ -227,9 +227,9 @@ namespace Fendelor.Logging
         public static void Write(string msg, LogSeverity severity, string category, int priority)
         {
             string title = FetchDetails(msg, null);
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
 
-            Logger.Write(title, category, priority, 0, l, msg);
+            Logger.Write(title, category, priority, 0, eventType, msg);
         }
 
         /// <param name="msg"></param>
@@ -240,9 +240,9 @@ namespace Fendelor.Logging
         public static void Write(string msg, object context, LogSeverity severity, string category, int priority)
         {
             string title = FetchDetails(msg, context);
-            TraceEventType l = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
+            TraceEventType eventType = (TraceEventType)Enum.Parse(typeof(TraceEventType), severity.ToString());
 
-            Logger.Write(title, category, priority, 0, l, msg);
+            Logger.Write(title, category, priority, 0, eventType, msg);
         }        
 
         /// <summary>
@@ -434,17 +434,13 @@ namespace Fendelor.Logging
 
         protected static string GetUserScopedFilePath(string logFileName)
         {
-            string friendlyName = logFileName;
-
             AppDomain domain = Thread.GetDomain();
 
             // The AppDomain friendly name goes before the extension, in the configured folder. For
             // example, "logs\app.log" in domain "MyApp.exe" becomes "logs\app_MyApp.exe.log"; a
             // relative folder resolves against the current directory.
-            friendlyName = Path.Combine(Path.GetDirectoryName(logFileName) ?? string.Empty, Path.GetFileNameWithoutExtension(logFileName) +
+            return Path.Combine(Path.GetDirectoryName(logFileName) ?? string.Empty, Path.GetFileNameWithoutExtension(logFileName) +
                                  "_" + domain.FriendlyName + Path.GetExtension(logFileName));
-
-            return friendlyName;
         }
     }
     #region User-scoped Trace listener Configuration Source Elements
