@@ -36,9 +36,9 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 		Dim NewGUID As String
 		Dim mvarSourceFile As String
 		Dim mvarTargetFile As String
-		Dim mvarZourceFile As String
+		Dim mvarPackageDir As String
 		Dim mvarDestPath As String
-		Dim mvarDestZath As String
+		Dim mvarStoredFile As String
 
 		SaveSuccess = False
 		LocTypeID = 0
@@ -143,10 +143,10 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 							CreateFolder(mvarDestPath)
 						End If
 
-						mvarZourceFile = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID
-						If FolderExists(mvarZourceFile) = False Then
-							WriteDebugLog(False, "FileItem::Save() - Creating package folder: " & mvarZourceFile, "Common")
-							CreateFolder(mvarZourceFile)
+						mvarPackageDir = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID
+						If FolderExists(mvarPackageDir) = False Then
+							WriteDebugLog(False, "FileItem::Save() - Creating package folder: " & mvarPackageDir, "Common")
+							CreateFolder(mvarPackageDir)
 						End If
 
 						mvarSourceFile = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID
@@ -157,13 +157,13 @@ Public Class FileItem 'local variable(s) to hold property value(s)
 							CopyFile(mvarSourcePath, mvarSourceFile)
 						End If
 
-						mvarDestZath = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID
+						mvarStoredFile = GetStorageDir(session) & ParentPkg.AccountGUID & System.IO.Path.DirectorySeparatorChar & ParentPkg.GUID & System.IO.Path.DirectorySeparatorChar & mvarGUID
 
-						If FileExists(mvarDestZath) = False Then
+						If FileExists(mvarStoredFile) = False Then
 							Err.Raise(12, APP_TITLE, "Unable to add the file to the storage directory.")
-							WriteDebugLog(False, "FileItem::Save() - Unable to add the file to the storage directory: " & mvarDestZath, "Common")
+							WriteDebugLog(False, "FileItem::Save() - Unable to add the file to the storage directory: " & mvarStoredFile, "Common")
 						Else
-							WriteDebugLog(False, "FileItem::Save() - File added to the storage directory: " & mvarDestZath, "Common")
+							WriteDebugLog(False, "FileItem::Save() - File added to the storage directory: " & mvarStoredFile, "Common")
 						End If
 					End If
 
@@ -393,7 +393,7 @@ ErrHand:
 		' Error handling processing.
 		If Err.Source <> "" Then
 			ErrStr = "An error occurred attempting to save the file item." & vbNewLine
-			ErrStr = ErrStr & "Number: " & CStr(Err.Number) & vbNewLine
+			ErrStr = ErrStr & "Number: " & Err.Number & vbNewLine
 			ErrStr = ErrStr & "Source: " & Err.Source & vbNewLine
 			ErrStr = ErrStr & "Description: " & Err.Description & vbNewLine
 			session.SetErrorMessage(ErrStr)
@@ -448,7 +448,7 @@ ErrHand:
 ErrHand:
 		If Err.Source <> "" Then
 			ErrStr = "An error occurred attempting to load the file item." & vbNewLine
-			ErrStr = ErrStr & "Number: " & CStr(Err.Number) & vbNewLine
+			ErrStr = ErrStr & "Number: " & Err.Number & vbNewLine
 			ErrStr = ErrStr & "Source: " & Err.Source & vbNewLine
 			ErrStr = ErrStr & "Description: " & Err.Description & vbNewLine
 			session.SetErrorMessage(ErrStr)

@@ -512,7 +512,7 @@ LocalError:
         If Err().Source <> "" Then
             Dim sMsg As String
             sMsg = "An error occurred attempting to save the package." & vbCrLf
-            sMsg = sMsg & "Number: " & CStr(Err().Number) & vbCrLf & "Source: " & Err().Source & vbCrLf & "Description: " & Err().Description & vbCrLf
+            sMsg = sMsg & "Number: " & Err().Number & vbCrLf & "Source: " & Err().Source & vbCrLf & "Description: " & Err().Description & vbCrLf
             session.SetErrorMessage(sMsg)
             Err().Clear()
         End If
@@ -686,7 +686,7 @@ LocalError:
 LocalError:
         If Err().Source <> "" Then
             sMsg = "An error occurred attempting to load the package." & vbCrLf
-            sMsg = sMsg & "Number: " & CStr(Err().Number) & vbCrLf & "Source: " & Err().Source & vbCrLf & "Description: " & Err().Description & vbCrLf
+            sMsg = sMsg & "Number: " & Err().Number & vbCrLf & "Source: " & Err().Source & vbCrLf & "Description: " & Err().Description & vbCrLf
             session.SetErrorMessage(sMsg)
             Err().Clear()
         End If

@@ -59,7 +59,7 @@ err_LoadPLF:
 			msg = pdklib.GetError(Err.Number, "LoadPLF", "")
 			If msg = "" Then
 				msg = "An error occurred attempting to load the PLF." & vbCrLf & _
-				 "Number: " & CStr(Err.Number) & vbCrLf & _
+				 "Number: " & Err.Number & vbCrLf & _
 				 "Source: " & Err.Source & vbCrLf & _
 				 "Description: " & Err.Description() & vbCrLf
 			End If
@@ -132,7 +132,7 @@ err_SavePLF:
 			Dim msg As String = pdklib.GetError(Err.Number, "SavePLF", "")
 			If msg = "" Then
 				msg = "There was an error creating the PLF." & vbCrLf & _
-				 "Number: " & CStr(Err.Number) & vbCrLf & _
+				 "Number: " & Err.Number & vbCrLf & _
 				 "Source: " & Err.Source & vbCrLf & _
 				 "Description: " & Err.Description() & vbCrLf
 			End If

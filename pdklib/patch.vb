@@ -846,9 +846,9 @@ HandleError:
                                             containsPkgFiles = True
 
                                             'Move all files to temp directory first
-                                            CopyFolder(session, SrcFoldersPath, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus), False)
+                                            CopyFolder(session, SrcFoldersPath, GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & mvarStatus, False)
                                             containsPkgFiles = False
-                                            gPkgImportNames.Add(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus))
+                                            gPkgImportNames.Add(GetStorageDir(session) & "00000000-0000-0000-0000-000000000000" & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & mvarStatus)
                                             gPkgImportLocs.Add("00000000-0000-0000-0000-000000000000")
                                         End If
                                     Else
@@ -867,9 +867,9 @@ HandleError:
                                         If (Path.GetFileName(SrcFoldersPath) = TrimGuid(PKG.GUID)) Then
                                             containsPkgFiles = True
                                             'Move all files to temp directory first
-                                            CopyFolder(session, SrcFoldersPath, GetStorageDir(session) & PKG.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus), False)
+                                            CopyFolder(session, SrcFoldersPath, GetStorageDir(session) & PKG.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & mvarStatus, False)
                                             containsPkgFiles = False
-                                            gPkgImportNames.Add(GetStorageDir(session) & PKG.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & CStr(mvarStatus))
+                                            gPkgImportNames.Add(GetStorageDir(session) & PKG.AccountGUID & System.IO.Path.DirectorySeparatorChar & "TEMP" & System.IO.Path.DirectorySeparatorChar & TrimGuid(PKG.GUID) & "%" & mvarStatus)
                                             gPkgImportLocs.Add(PKG.AccountGUID)
                                         End If
                                     End If
